@@ -1,0 +1,61 @@
+Imports System.DirectoryServices
+Imports System.Collections.Generic
+
+Namespace IISAdsi
+
+    ''' <summary>
+    ''' IIS 6 manager: it supplies the IIS 6 site and pool types to the shared ADSI base.
+    ''' </summary>
+    Public Class IIS6Manager
+
+        Inherits IISAdsiManager
+
+        ''' <summary>
+        ''' Filled on first access from the AppPools node and never refreshed, so pools changed
+        ''' afterwards are not seen.
+        ''' </summary>
+        Private _ApplicationPools As Dictionary(Of String, IApplicationPool) = Nothing
+        Public Overrides ReadOnly Property ApplicationPools() As System.Collections.Generic.Dictionary(Of String, IApplicationPool)
+            Get
+                If (_ApplicationPools Is Nothing) Then
+                    _ApplicationPools = New Dictionary(Of String, IApplicationPool)
+                    Dim AppPoolsEntries As New DirectoryEntry(AdsiWebServicePath + "/AppPools")
+                    For Each AppPool As Object In AppPoolsEntries.Children
+                        Dim appPoolApplicationPool As New IIS6ApplicationPool(DirectCast(AppPool, DirectoryEntry), Me)
+                        ' A repeated pool name would make Add throw.
+                        _ApplicationPools.Add(appPoolApplicationPool.Name, appPoolApplicationPool)
+                    Next
+                End If
+                ' Callers get a copy, so adding or removing keys does not change the cache; the
+                ' pool objects are shared.
+                Return New Dictionary(Of String, IApplicationPool)(_ApplicationPools)
+
+            End Get
+        End Property
+
+        Public Overrides Function AddApplicationPool(ByVal Name As String) As IApplicationPool
+            Throw New NotImplementedException
+        End Function
+
+        Public Overrides Sub RemoveApplicationPool(ByVal Name As String)
+            Throw New NotImplementedException
+        End Sub
+
+        Public Sub New()
+            MyBase.New()
+        End Sub
+
+        Public Sub New(ByVal RemoteServerName As String)
+            MyBase.New(RemoteServerName)
+        End Sub
+
+        ''' <summary>
+        ''' Hook the base calls for each site entry it finds.
+        ''' </summary>
+        Protected Overrides Function CreateSite(ByVal ServerManager As IISAdsiManager, ByVal Site As DirectoryEntry) As IISAdsiSite
+            Return New IIS6Site(ServerManager, Site)
+        End Function
+
+    End Class
+
+End Namespace
