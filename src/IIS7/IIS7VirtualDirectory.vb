@@ -97,7 +97,7 @@ Public Class IIS7VirtualDirectory
             If _WebConfiguration Is Nothing Then
                 ' Loaded once for this site name and site-relative path. Later reads and writes
                 ' share this object, so edits accumulate in it until the manager commits.
-                _WebConfiguration = IIS7Server.IIS7Server.GetWebConfiguration(Me.Application.Site.Name, Me.SiteRelativeVirtualPath)
+                _WebConfiguration = IIS7Server.IIS7Server.GetWebConfiguration(Me.ApplicationImplementation.SiteImplementation.Name, Me.SiteRelativeVirtualPath)
             End If
             Return _WebConfiguration
         End Get

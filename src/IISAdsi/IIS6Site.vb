@@ -25,10 +25,6 @@ Namespace IISAdsi
             Return New IIS6Binding(Site, BindingMetabasePropertyRepresentation, Secure)
         End Function
 
-        Public Overrides Function AddBinding(ByVal BindingInformation As String, ByVal CertificateHash() As Byte, ByVal CertificateStoreName As String, ByVal sslFlags As Integer) As IBinding
-            Throw New System.NotImplementedException()
-        End Function
-
         Public Sub New(ByVal ServerManager As IISAdsiManager, ByVal Site As DirectoryEntry)
             MyBase.New(ServerManager, Site)
         End Sub

@@ -136,6 +136,21 @@ Namespace IISAdsi
         End Function
 
         ''' <summary>
+        ''' The cache entry goes first, then the site's node under W3SVC, if there is one.
+        ''' </summary>
+        Public Overrides Sub RemoveSite(ByVal Identifier As String)
+            If _Sites IsNot Nothing AndAlso _Sites.ContainsKey(Identifier) Then
+                _Sites.Remove(Identifier)
+            End If
+
+            Dim Site As DirectoryEntry = WebService.Children.Find(Identifier)
+
+            If Site IsNot Nothing Then
+                WebService.Children.Remove(Site)
+            End If
+        End Sub
+
+        ''' <summary>
         ''' Filters defined on the W3SVC node itself, loaded once and cached. A copy of the list is
         ''' returned.
         ''' </summary>

@@ -131,11 +131,30 @@ Namespace IISAdsi
             Return Nothing
         End Function
 
+        ''' <summary>
+        ''' SNI flags don't exist on IIS 5/6, so sslFlags is not used.
+        ''' </summary>
+        Public Overrides Function AddBinding(ByVal BindingInformation As String, ByVal CertificateHash As Byte(), ByVal CertificateStoreName As String, ByVal sslFlags As Integer) As IBinding
+            Return AddBinding(BindingInformation, CertificateHash, CertificateStoreName)
+        End Function
+
         Public Overrides Sub RemoveBinding(ByVal Binding As IBinding)
             Me.LoadBindings()
             ' A binding that isn't in the cached list is ignored.
             _Bindings.Remove(Binding)
         End Sub
+
+        ''' <summary>
+        ''' The site node's AccessSSL flag; a change is written at CommitChanges.
+        ''' </summary>
+        Public Overrides Property RequireSSL() As Boolean
+            Get
+                Return CBool(Me.Site.Properties("AccessSSL").Value)
+            End Get
+            Set(ByVal value As Boolean)
+                Me.Site.Properties("AccessSSL").Value = value
+            End Set
+        End Property
 
         Public Overrides Sub ConfigureAuthenticationMethod(ByVal Configuration As AuthenticationMethodConfigurationBase)
             Configuration.Apply(Me.Site)

@@ -1,0 +1,7 @@
+''' <summary>
+''' Settings for basic authentication; it has none beyond Enabled.
+''' </summary>
+Public Interface IBasicAuthenticationConfiguration
+    Inherits IAuthenticationMethodConfiguration
+
+End Interface
