@@ -28,7 +28,7 @@ Public MustInherit Class VirtualDirectoryBase
     End Property
     ''' <summary>
     ''' Example: application "/app" with Path "/images" gives "/app/images"; with Path "/" gives
-    ''' "/app".
+    ''' "/app". Under the root application "/", Path "/images" gives "/images".
     ''' </summary>
     Public ReadOnly Property SiteRelativeVirtualPath() As String
         Get
@@ -37,7 +37,7 @@ Public MustInherit Class VirtualDirectoryBase
             Path = Application.Path
 
             If Me.Path <> "/" Then
-                Path += Me.Path
+                Path = Path.TrimEnd("/"c) & Me.Path
             End If
 
             Return Path
