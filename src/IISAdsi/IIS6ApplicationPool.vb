@@ -1,4 +1,5 @@
 Imports System.DirectoryServices
+Imports System.Text.RegularExpressions
 
 Namespace IISAdsi
 
@@ -49,7 +50,22 @@ Namespace IISAdsi
                 Return _ManagedRuntimeVersion
             End Get
             Set(ByVal value As String)
-                Throw New NotImplementedException()
+                ' The reverse of DetermineManagedRuntimeVersion: each script map of this pool's
+                ' applications that runs from a framework version folder moves to the folder of
+                ' that version. The manager's CommitChanges writes them.
+                Dim Folder As String = If(value = "v2.0", "v2.0.50727", "v4.0.30319")
+
+                For Each Site As IWebSite In Server.Sites.Values
+                    For Each Application As IApplication In Site.Applications.Values
+                        If (Application.ApplicationPoolName = Name) Then
+                            For Each sm As ScriptMap In Application.ScriptMaps
+                                sm.ScriptProcessor = New IO.FileInfo(Regex.Replace(sm.ScriptProcessor.FullName, "([\\/]Framework(64)?[\\/])v\d+\.\d+\.\d+(?=[\\/])", "${1}" & Folder, RegexOptions.IgnoreCase))
+                            Next
+                        End If
+                    Next
+                Next
+
+                _ManagedRuntimeVersion = value
             End Set
         End Property
 
@@ -110,7 +126,7 @@ Namespace IISAdsi
 
         Public ReadOnly Property State() As RunningState Implements IApplicationPool.State
             Get
-                Return RunningState.Unknown
+                Return IISAdsiManager.ConvertMetabaseStateToRunningState(ApplicationPool.Properties("AppPoolState").Value)
             End Get
         End Property
 

@@ -29,7 +29,7 @@ Namespace IISAdsi
                 Return bytes
             End Get
             Set(ByVal value As Byte())
-
+                SiteImplementation.Properties("SSLCertHash").Value = Array.ConvertAll(value, Function(b) b.ToString("X2"))
             End Set
         End Property
 

@@ -33,12 +33,51 @@ Namespace IISAdsi
             End Get
         End Property
 
+        ''' <summary>
+        ''' The pool is written to the metabase at once; the cache takes it if it is loaded.
+        ''' </summary>
         Public Overrides Function AddApplicationPool(ByVal Name As String) As IApplicationPool
-            Throw New NotImplementedException
+            Dim AppPoolEntry As DirectoryEntry = AppPoolsEntry.Children.Add(Name, "IIsApplicationPool")
+            AppPoolEntry.CommitChanges()
+            Dim ApplicationPool As New IIS6ApplicationPool(AppPoolEntry, Me)
+
+            If _ApplicationPools IsNot Nothing Then
+                _ApplicationPools.Add(ApplicationPool.Name, ApplicationPool)
+            End If
+
+            Return ApplicationPool
         End Function
 
         Public Overrides Sub RemoveApplicationPool(ByVal Name As String)
-            Throw New NotImplementedException
+            If _ApplicationPools IsNot Nothing AndAlso _ApplicationPools.ContainsKey(Name) Then
+                _ApplicationPools.Remove(Name)
+            End If
+
+            Dim AppPoolEntry As DirectoryEntry = AppPoolsEntry.Children.Find(Name)
+
+            If AppPoolEntry IsNot Nothing Then
+                AppPoolsEntry.Children.Remove(AppPoolEntry)
+            End If
+        End Sub
+
+        Private ReadOnly Property AppPoolsEntry() As DirectoryEntry
+            Get
+                Return New DirectoryEntry(AdsiWebServicePath + "/AppPools")
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Loaded pools are written first, with their process model changes; then the sites and
+        ''' the service.
+        ''' </summary>
+        Public Overrides Sub CommitChanges()
+            If _ApplicationPools IsNot Nothing Then
+                For Each Pool As IIS6ApplicationPool In _ApplicationPools.Values
+                    Pool.ApplicationPool.CommitChanges()
+                Next
+            End If
+
+            MyBase.CommitChanges()
         End Sub
 
         Public Sub New()

@@ -53,7 +53,7 @@ Namespace IISAdsi
 
         Public Overrides Function AddVirtualDirectory(ByVal Path As String, ByVal PhysicalPath As String) As IVirtualDirectory
 
-            Dim NewChildren As DirectoryEntry = IISAdsiManager.CreateVirtualDirectory(Me, Path, PhysicalPath)
+            Dim NewChildren As DirectoryEntry = IISAdsiManager.CreateVirtualDirectory(Me, Me.FullPath & Path, PhysicalPath)
 
             Dim VirtualDirectory As New IISAdsiVirtualDirectory(Me, NewChildren)
 

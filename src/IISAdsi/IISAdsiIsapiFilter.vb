@@ -25,13 +25,13 @@ Namespace IISAdsi
 
         Public ReadOnly Property Enabled() As Boolean Implements IIsapiFilter.Enabled
             Get
-                Throw New System.NotImplementedException()
+                Return CBool(Filter.Properties("FilterEnabled").Value)
             End Get
         End Property
 
         Public ReadOnly Property EnableCache() As Boolean Implements IIsapiFilter.EnableCache
             Get
-                Throw New System.NotImplementedException()
+                Return CBool(Filter.Properties("FilterEnableCache").Value)
             End Get
         End Property
 

@@ -130,8 +130,14 @@ Namespace IISAdsi
 
             WebSite.CommitChanges()
 
+            ' The site is written, so a cache loaded now holds it; one loaded before takes it here.
+            If _Sites Is Nothing Then
+                Return Me.Sites(WebSite.Name)
+            End If
 
-            Return CreateSite(Me, WebSite)
+            Dim Site As IISAdsiSite = CreateSite(Me, WebSite)
+            _Sites.Add(Site.Identifier, Site)
+            Return Site
 
         End Function
 
@@ -234,6 +240,25 @@ Namespace IISAdsi
         End Function
 
         ''' <summary>
+        ''' Maps the metabase's ServerState and AppPoolState (1 starting, 2 started, 3 stopping,
+        ''' 4 stopped) to RunningState. Any other value, or none, is Unknown.
+        ''' </summary>
+        Public Shared Function ConvertMetabaseStateToRunningState(ByVal State As Object) As RunningState
+            Select Case CInt(State)
+                Case 1
+                    Return RunningState.Starting
+                Case 2
+                    Return RunningState.Started
+                Case 3
+                    Return RunningState.Stopping
+                Case 4
+                    Return RunningState.Stopped
+                Case Else
+                    Return RunningState.Unknown
+            End Select
+        End Function
+
+        ''' <summary>
         ''' Returns the path after "/w3svc/&lt;id&gt;/root". For example, ".../W3SVC/1/Root/app/img"
         ''' gives "/app/img". The site root, or a path that doesn't match, gives "/".
         ''' </summary>
@@ -274,9 +299,9 @@ Namespace IISAdsi
                 Throw New Exception(String.Format("No virtual directory exists under which a virtual directory could be created at the path {0}", FullPath))
             End If
 
-            ' The parent directory's full path is removed to leave a relative path. With
+            ' The parent directory's full path is cut off the front to leave a relative path. With
             ' "/app/data" under "/app" this gives "/data", which becomes the child name "data".
-            Dim Path As String = FullPath.Replace(VirtualDirectory.FullPath, String.Empty)
+            Dim Path As String = FullPath.Substring(VirtualDirectory.FullPath.Length)
 
             Return CreateVirtualDirectory(VirtualDirectory.VirtualDirectory, Path, PhysicalPath)
         End Function
@@ -358,7 +383,7 @@ Namespace IISAdsi
         ''' </summary>
         Public Shared Function GetScriptMapsForComponent(ByVal Component As DirectoryEntry) As List(Of ScriptMap)
             Dim ScriptMaps As New List(Of ScriptMap)
-            Dim MetabaseValue As Object() = CType(Component.Properties("ScriptMaps").Value, Object())
+            Dim MetabaseValue As Object() = Component.Properties("ScriptMaps").Cast(Of Object)().ToArray()
 
             If MetabaseValue IsNot Nothing Then
                 For Each ScriptMap As String In MetabaseValue

@@ -52,7 +52,7 @@ Namespace IISAdsi
 
         Public Overrides ReadOnly Property State() As RunningState
             Get
-                Return RunningState.Unknown
+                Return IISAdsiManager.ConvertMetabaseStateToRunningState(Me.Site.Properties("ServerState").Value)
             End Get
         End Property
 
@@ -127,8 +127,17 @@ Namespace IISAdsi
             Return NewBinding
         End Function
 
+        ''' <summary>
+        ''' BindingInformation is in the metabase form, such as ":443:host". The binding reaches the
+        ''' metabase only at CommitChanges.
+        ''' </summary>
         Public Overrides Function AddBinding(ByVal BindingInformation As String, ByVal CertificateHash As Byte(), ByVal CertificateStoreName As String) As IBinding
-            Return Nothing
+            Dim NewBinding As IISAdsiBinding = Me.CreateBinding(Me, BindingInformation, Secure:=True)
+            NewBinding.CertificateHash = CertificateHash
+            NewBinding.CertificateStoreName = CertificateStoreName
+            Me.LoadBindings()
+            _Bindings.Add(NewBinding)
+            Return NewBinding
         End Function
 
         ''' <summary>

@@ -23,11 +23,11 @@ Public Class IISAdsiVirtualDirectory
             Path = ComponentPath
 
             ' Example: app "/app", entry "/app/images" gives "/images"; entry "/app" itself gives
-            ' "/".
+            ' "/". Under the root application "/", entry "/images" gives "/images".
             If ComponentPath = ApplicationImplementation.Path Then
                 Path = "/"
             Else
-                Path = ComponentPath.Substring(ApplicationImplementation.Path.Length)
+                Path = ComponentPath.Substring(ApplicationImplementation.Path.TrimEnd("/"c).Length)
             End If
         End Get
     End Property
