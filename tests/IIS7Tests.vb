@@ -11,10 +11,6 @@ Public Class IIS7Tests
 
     Private Shared ReadOnly Hash As Byte() = {&H3A, &H7F, &H19, &HC2}
 
-    Private Shared Function Reopen() As IWebServerManager
-        Return GetManagerFactory().InstantiateManager()
-    End Function
-
     Private Shared Function Location(ByVal Path As String) As XElement
         Return ReadFile("Windows/system32/inetsrv/config/applicationHost.config").Root.Elements("location").Single(Function(E) E.@path = Path)
     End Function

@@ -12,10 +12,6 @@ Public Class IISAdsiTests
 
     Private Shared ReadOnly Hash As Byte() = {&H1, &H2, &HAB, &HCD}
 
-    Private Shared Function Reopen() As IWebServerManager
-        Return GetManagerFactory().InstantiateManager()
-    End Function
-
     Private Shared Function Node(ByVal Location As String) As XElement
         Return ReadFile("Windows/system32/inetsrv/MetaBase.xml").Root.Elements().SingleOrDefault(Function(E) E.@Location = Location)
     End Function

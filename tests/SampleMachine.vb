@@ -38,6 +38,13 @@ Friend Module SampleMachine
         Return WebServerManagement.GetManagerFactory().InstantiateManager()
     End Function
 
+    ''' <summary>
+    ''' A new manager on the installed server, to read back what another one committed.
+    ''' </summary>
+    Friend Function Reopen() As IWebServerManager
+        Return WebServerManagement.GetManagerFactory().InstantiateManager()
+    End Function
+
     Friend Function ReadFile(ByVal RelativePath As String) As XDocument
         Return XDocument.Load(Path.Combine(Root, RelativePath))
     End Function

@@ -19,7 +19,7 @@ Namespace IISAdsi
             Get
                 If (_ApplicationPools Is Nothing) Then
                     _ApplicationPools = New Dictionary(Of String, IApplicationPool)
-                    Dim AppPoolsEntries As New DirectoryEntry(AdsiWebServicePath + "/AppPools")
+                    Dim AppPoolsEntries As DirectoryEntry = AppPoolsEntry
                     For Each AppPool As Object In AppPoolsEntries.Children
                         Dim appPoolApplicationPool As New IIS6ApplicationPool(DirectCast(AppPool, DirectoryEntry), Me)
                         ' A repeated pool name would make Add throw.
