@@ -139,13 +139,18 @@ Public Class IISAdsiTests
             Assert.Equal({"/", "/shop"}, Site.Applications.Keys)
             Site.AddApplication("/app1", "inetpub/app1").ApplicationPoolName = "ShopPool"
             Site.AddApplication("/docs/manual", "inetpub/manual")
+            Site.AddApplication("/shopping", "inetpub/shopping")
+            Site.AddApplication("/shop/cart", "inetpub/cart")
+            Manager.CommitChanges()
+            Dim Exists As Exception = Assert.Throws(Of Exception)(Function() Site.AddApplication("/docs", "inetpub/docs"))
+            Assert.Equal("Virtual directory docs already exists under IIS://localhost/W3SVC/1/Root.", Exists.Message)
             Site.RemoveApplication("/shop")
             Manager.CommitChanges()
         End Using
 
         Using Manager As IWebServerManager = Reopen()
             Dim Site As IWebSite = Manager.DefaultSite
-            Assert.Equal({"/", "/docs/manual", "/app1"}, Site.Applications.Keys)
+            Assert.Equal({"/", "/docs/manual", "/app1", "/shopping"}, Site.Applications.Keys)
             Assert.Equal("DefaultAppPool", Site.RootApplication.ApplicationPoolName)
             Assert.Equal("ShopPool", Site.Applications("/app1").ApplicationPoolName)
             Assert.Equal("1/docs/manual", Site.Applications("/docs/manual").FullPath)
@@ -181,6 +186,9 @@ Public Class IISAdsiTests
             Shop.AddVirtualDirectory("/css", "inetpub/css")
             Shop.AddVirtualDirectory("/images/thumbs", "inetpub/thumbs")
             Root.AddVirtualDirectory("/files1", "inetpub/files")
+            Root.AddVirtualDirectory("/docsets", "inetpub/docsets")
+            Root.AddVirtualDirectory("/docs/old", "inetpub/old")
+            Manager.CommitChanges()
             Root.RemoveVirtualDirectory("/docs")
             Shop.VirtualDirectories("/images").PhysicalPath = "inetpub/pictures"
             Manager.CommitChanges()
@@ -190,7 +198,7 @@ Public Class IISAdsiTests
             Dim Shop As IApplication = Manager.DefaultSite.Applications("/shop")
             Assert.Equal({"/", "/css", "/images", "/images/thumbs"}, Shop.VirtualDirectories.Keys.OrderBy(Function(K) K, StringComparer.Ordinal))
             Assert.Equal("inetpub/pictures", Shop.VirtualDirectories("/images").PhysicalPath)
-            Assert.Equal({"/", "/files1"}, Manager.DefaultSite.RootApplication.VirtualDirectories.Keys)
+            Assert.Equal({"/", "/files1", "/docsets"}, Manager.DefaultSite.RootApplication.VirtualDirectories.Keys)
         End Using
         Assert.Equal("inetpub/thumbs", Node("/LM/W3SVC/1/Root/shop/images/thumbs").@Path)
     End Sub
@@ -198,8 +206,8 @@ Public Class IISAdsiTests
     <Fact>
     Public Sub J9_AddsConfiguresAndRemovesApplicationPools()
         Using Manager As IWebServerManager = SampleMachine.OpenManager(6)
-            Assert.True(Manager.ApplicationPools("ShopPool").Enable32BitMode)
             Dim Blog As IApplicationPool = Manager.AddApplicationPool("BlogPool")
+            Assert.True(Manager.ApplicationPools("ShopPool").Enable32BitMode)
             Blog.ProcessModel.IdentityType = ApplicationPoolProcessModelIdentityType.SpecificUser
             Blog.ProcessModel.UserName = "blog"
             Blog.ProcessModel.Password = "secret"
@@ -318,11 +326,15 @@ Public Class IISAdsiTests
     Public Sub J16_AppliesDocumentFooters()
         Using Manager As IWebServerManager = SampleMachine.OpenManager(6)
             Manager.DefaultSite.ApplyDocumentFooterConfiguration(New DocumentFooterConfiguration With {.Enabled = True, .FooterText = "(c) Shop"})
-            Manager.Sites("2").ApplyDocumentFooterConfiguration(New DocumentFooterConfiguration)
+            Dim FromFile As New DocumentFooterConfiguration With {.Enabled = True, .Source = DocumentFooterConfiguration.FooterSource.File, .FooterFile = New FileInfo("inetpub/footer.htm")}
+            Manager.Sites("2").ApplyDocumentFooterConfiguration(FromFile)
+            Manager.Sites("2").ApplyDocumentFooterConfiguration(New DocumentFooterConfiguration With {.FooterText = "lost"})
             Manager.CommitChanges()
         End Using
 
         Assert.Equal({"TRUE", "FALSE"}, {Node("/LM/W3SVC/1").@EnableDocFooter, Node("/LM/W3SVC/2").@EnableDocFooter})
+        Assert.Equal("STRING:(c) Shop", Node("/LM/W3SVC/1").@DefaultDocFooter)
+        Assert.Equal("FILE:" & Path.Combine(SampleMachine.Root, "inetpub/footer.htm"), Node("/LM/W3SVC/2").@DefaultDocFooter)
     End Sub
 
     <Fact>

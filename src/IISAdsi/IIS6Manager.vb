@@ -34,16 +34,20 @@ Namespace IISAdsi
         End Property
 
         ''' <summary>
-        ''' The pool is written to the metabase at once; the cache takes it if it is loaded.
+        ''' The pool is written to the metabase at once. The pool returned is the cache's, so that
+        ''' CommitChanges writes what is set on it.
         ''' </summary>
         Public Overrides Function AddApplicationPool(ByVal Name As String) As IApplicationPool
             Dim AppPoolEntry As DirectoryEntry = AppPoolsEntry.Children.Add(Name, "IIsApplicationPool")
             AppPoolEntry.CommitChanges()
-            Dim ApplicationPool As New IIS6ApplicationPool(AppPoolEntry, Me)
 
-            If _ApplicationPools IsNot Nothing Then
-                _ApplicationPools.Add(ApplicationPool.Name, ApplicationPool)
+            ' A cache loaded now holds the written pool; one loaded before takes it here.
+            If _ApplicationPools Is Nothing Then
+                Return Me.ApplicationPools(Name)
             End If
+
+            Dim ApplicationPool As New IIS6ApplicationPool(AppPoolEntry, Me)
+            _ApplicationPools.Add(ApplicationPool.Name, ApplicationPool)
 
             Return ApplicationPool
         End Function

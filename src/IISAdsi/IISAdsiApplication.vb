@@ -71,10 +71,12 @@ Namespace IISAdsi
             ' Nothing below; an unknown path throws.
             Dim VirtualDirectory As IISAdsiVirtualDirectory = DirectCast(VirtualDirectories(Path), IISAdsiVirtualDirectory)
 
-            _VirtualDirectories.Remove(Path)
+            ' The directories below it go with it, as its node's subtree does.
+            For Each Key As String In _VirtualDirectories.Keys.Where(Function(K) K = Path OrElse K.StartsWith(Path & "/")).ToList()
+                _VirtualDirectories.Remove(Key)
+            Next
 
-            ' This runs after the cache removal, so the directory being removed cannot be chosen
-            ' as its own parent.
+            ' A directory is never its own parent, as only whole-segment ancestors count.
             Dim ParentVirtualDirectoryEntry As DirectoryEntry = FindClosestParentVirtualDirectoryToComponent(VirtualDirectory.FullPath).VirtualDirectory
 
             ParentVirtualDirectoryEntry.Children.Remove(VirtualDirectory.VirtualDirectory)
@@ -163,15 +165,15 @@ Namespace IISAdsi
         End Sub
 
         ''' <summary>
-        ''' Returns the virtual directory with the longest FullPath that is a prefix of the given
-        ''' path, or the root if none is longer. For "/a/b/c" with "/a" and "/a/b" present, the
-        ''' result is "/a/b".
+        ''' Returns the virtual directory with the longest FullPath that is a whole-segment ancestor
+        ''' of the given path, or the root if none is longer. For "/a/b/c" with "/a" and "/a/b"
+        ''' present, the result is "/a/b"; for "/ab" it is the root.
         ''' </summary>
         Public Function FindClosestParentVirtualDirectoryToComponent(ByVal ComponentFullPath As String) As IISAdsiVirtualDirectory
             Dim Result As IISAdsiVirtualDirectory = DirectCast(Me.RootVirtualDirectory, IISAdsiVirtualDirectory)
 
             For Each VirtualDirectory As IVirtualDirectory In Me.VirtualDirectories.Values
-                If (ComponentFullPath.StartsWith(VirtualDirectory.FullPath) And VirtualDirectory.FullPath.Length > Result.FullPath.Length) Then
+                If (ComponentFullPath.StartsWith(VirtualDirectory.FullPath & "/") And VirtualDirectory.FullPath.Length > Result.FullPath.Length) Then
                     Result = DirectCast(VirtualDirectory, IISAdsiVirtualDirectory)
                 End If
             Next

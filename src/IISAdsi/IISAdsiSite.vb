@@ -95,10 +95,13 @@ Namespace IISAdsi
         End Function
 
         Public Overrides Sub RemoveApplication(ByVal Path As String)
-            ' Reading Applications first makes sure _Applications is loaded before the Remove on
-            ' the next line. An unknown path throws KeyNotFoundException.
+            ' Reading Applications first makes sure _Applications is loaded before the Remove
+            ' below. An unknown path throws KeyNotFoundException. Applications below it go with it,
+            ' as its node's subtree does.
             Dim Application As IISAdsiApplication = CType(Me.Applications(Path), IISAdsiApplication)
-            _Applications.Remove(Path)
+            For Each Key As String In _Applications.Keys.Where(Function(K) K.Equals(Path, StringComparison.OrdinalIgnoreCase) OrElse K.StartsWith(Path & "/", StringComparison.OrdinalIgnoreCase)).ToList()
+                _Applications.Remove(Key)
+            Next
 
             Dim ApplicationSchemaClassName As String = Application.Application.SchemaClassName
             Dim Parent As DirectoryEntry = Me.FindClosestParentVirtualDirectoryToComponent(Application.FullPath).VirtualDirectory
@@ -213,8 +216,18 @@ Namespace IISAdsi
         End Sub
 
         Public Overrides Sub ApplyDocumentFooterConfiguration(ByVal Config As DocumentFooterConfiguration)
-            ' The property is written as the strings "TRUE" or "FALSE".
+            ' The property is written as the strings "TRUE" or "FALSE". When disabled,
+            ' DefaultDocFooter keeps its earlier value.
             Me.Site.Properties("EnableDocFooter").Value = IIf(Config.Enabled, "TRUE", "FALSE")
+
+            If Config.Enabled Then
+                ' "FILE:" and the file's full path, or "STRING:" and the footer text.
+                If Config.Source = DocumentFooterConfiguration.FooterSource.File Then
+                    Me.Site.Properties("DefaultDocFooter").Value = "FILE:" & Config.FooterFile.FullName
+                Else
+                    Me.Site.Properties("DefaultDocFooter").Value = "STRING:" & Config.FooterText
+                End If
+            End If
         End Sub
 
         Public Overrides Property RequestContentLengthLimit() As Integer
@@ -318,13 +331,14 @@ Namespace IISAdsi
         End Sub
 
         ''' <summary>
-        ''' The longest matching FullPath prefix wins, starting from RootApplication. With
-        ''' applications "/app" and "/app/sub", the component "/app/sub/img" resolves to "/app/sub".
+        ''' The longest FullPath that is a whole-segment ancestor wins, starting from
+        ''' RootApplication. With applications "/app" and "/app/sub", the component "/app/sub/img"
+        ''' resolves to "/app/sub", and "/apps" to the root.
         ''' </summary>
         Public Function FindClosestParentApplicationToComponent(ByVal ComponentFullPath As String) As IISAdsiApplication
             Dim Application As IISAdsiApplication = CType(Me.RootApplication, IISAdsiApplication)
             For Each App As IApplication In Me.Applications.Values
-                If ComponentFullPath.StartsWith(App.FullPath) And _
+                If ComponentFullPath.StartsWith(App.FullPath & "/") And _
                         App.FullPath.Length() > Application.FullPath.Length() Then
                     Application = CType(App, IISAdsiApplication)
                 End If
