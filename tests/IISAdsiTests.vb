@@ -68,6 +68,7 @@ Public Class IISAdsiTests
             Assert.Equal({8081, 443}, Shop.Bindings.Select(Function(B) B.Port))
             Assert.Equal("shop.local", Shop.Bindings(0).Host)
             Assert.Equal({"/", "/files"}, Shop.RootApplication.VirtualDirectories.Keys)
+            Assert.Equal("DefaultAppPool", Shop.RootApplication.ApplicationPoolName)
         End Using
         Assert.True(Directory.Exists(Path.Combine(SampleMachine.Root, "inetpub/blog")))
         Assert.Null(Node("/LM/W3SVC/2/Root"))
@@ -208,10 +209,11 @@ Public Class IISAdsiTests
         Using Manager As IWebServerManager = SampleMachine.OpenManager(6)
             Dim Blog As IApplicationPool = Manager.AddApplicationPool("BlogPool")
             Assert.True(Manager.ApplicationPools("ShopPool").Enable32BitMode)
+            Assert.Throws(Of COMException)(Function() Manager.AddApplicationPool("ShopPool"))
             Blog.ProcessModel.IdentityType = ApplicationPoolProcessModelIdentityType.SpecificUser
             Blog.ProcessModel.UserName = "blog"
             Blog.ProcessModel.Password = "secret"
-            Manager.AddApplicationPool("WikiPool")
+            Assert.Equal(ApplicationPoolProcessModelIdentityType.NetworkService, Manager.AddApplicationPool("WikiPool").ProcessModel.IdentityType)
             Manager.ApplicationPools("ShopPool").ManagedRuntimeVersion = "v4.0"
             Manager.ApplicationPools("DefaultAppPool").ManagedRuntimeVersion = "v2.0"
             Manager.RemoveApplicationPool("WikiPool")
@@ -277,6 +279,7 @@ Public Class IISAdsiTests
             Windows.Enabled = True
             Dim Shop As IApplication = Manager.DefaultSite.Applications("/shop")
             Shop.ConfigureAuthenticationMethod(Windows)
+            Shop.ConfigureAuthenticationMethod(Factory.CreateAuthenticationMethodConfiguration(AuthenticationMethod.Anonymous))
             Shop.VirtualDirectories("/images").ConfigureAuthenticationMethods(Methods)
             Manager.CommitChanges()
         End Using
@@ -284,6 +287,15 @@ Public Class IISAdsiTests
         Assert.Equal({"3", "guest"}, {Node("/LM/W3SVC/1").@AuthFlags, Node("/LM/W3SVC/1").@anonymoususername})
         Assert.Equal("4", Node("/LM/W3SVC/1/Root/shop").@AuthFlags)
         Assert.Equal("3", Node("/LM/W3SVC/1/Root/shop/images").@AuthFlags)
+
+        ' A new directory is anonymous as well, whatever its parent.
+        Using Manager As IWebServerManager = Reopen()
+            Dim Windows As AuthenticationMethodConfigurationBase = Factory.CreateAuthenticationMethodConfiguration(AuthenticationMethod.Windows)
+            Windows.Enabled = True
+            Manager.DefaultSite.Applications("/shop").AddVirtualDirectory("/private", "inetpub/private").ConfigureAuthenticationMethod(Windows)
+            Manager.CommitChanges()
+        End Using
+        Assert.Equal("5", Node("/LM/W3SVC/1/Root/shop/private").@AuthFlags)
     End Sub
 
     <Fact>
@@ -294,6 +306,7 @@ Public Class IISAdsiTests
             Dim Intranet As IApplication = Manager.Sites("2").RootApplication
             Assert.Equal({".asp", ".aspx", ".ashx"}, Site.ScriptMaps.Select(Function(M) M.Extension))
             Assert.False(Site.HasWildcardScriptMap)
+            Assert.Equal({".aspx", ".asmx", ".gif"}, Shop.VirtualDirectories("/images").ScriptMaps.Select(Function(M) M.Extension))
             Site.AddScriptMap(Map("*", "Windows/wildcard.dll"))
             Shop.RemoveScriptMap(Map(".gif", "Windows/system32/inetsrv/static.dll", "GET"))
             Shop.VirtualDirectories("/images").AddScriptMap(Map(".png", "Windows/image.dll", "GET"))
@@ -305,7 +318,7 @@ Public Class IISAdsiTests
             Dim Shop As IApplication = Manager.DefaultSite.Applications("/shop")
             Assert.True(Manager.DefaultSite.HasWildcardScriptMap)
             Assert.Equal({".aspx", ".asmx"}, Shop.ScriptMaps.Select(Function(M) M.Extension))
-            Assert.Equal(".png", Shop.VirtualDirectories("/images").ScriptMaps.Single().Extension)
+            Assert.Equal({".aspx", ".asmx", ".gif", ".png"}, Shop.VirtualDirectories("/images").ScriptMaps.Select(Function(M) M.Extension))
             Assert.Equal({".php", ".aspx", ".asmx"}, Manager.Sites("2").RootApplication.ScriptMaps.Select(Function(M) M.Extension))
         End Using
     End Sub
@@ -402,10 +415,11 @@ Public Class IISAdsiTests
         Assert.Equal(2, Entry.Properties("AuthFlags").Value)
         Assert.Null(Entry.Properties("AnonymousUserName").Value)
 
-        Dim Unset As New DirectoryEntry("IIS://localhost/W3SVC/1/Root/shop")
+        Dim Unset As New DirectoryEntry("IIS://localhost/W3SVC/2/Root")
         Windows.Enabled = True
         Windows.Apply(Unset)
-        Assert.Equal(4, Unset.Properties("AuthFlags").Value)
+        Assert.Equal(5, Unset.Properties("AuthFlags").Value)
+
     End Sub
 
     <Fact>

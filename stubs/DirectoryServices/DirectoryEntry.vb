@@ -114,9 +114,13 @@ Public Class DirectoryEntry
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' A new entry whose name is taken fails and writes nothing, as ADSI does.
+    ''' </summary>
     Public Sub CommitChanges()
         Dim Target As XElement = Node()
-        If Target Is Nothing Then
+        If _NewClass IsNot Nothing Then
+            If Target IsNot Nothing Then Throw New COMException("Cannot create a file when that file already exists.", &H800700B7)
             Target = Metabase.AddNode(_NewClass, _Location)
             _NewClass = Nothing
         End If

@@ -15,6 +15,11 @@ Friend NotInheritable Class Metabase
     Private Shared ReadOnly _Loaded As New Dictionary(Of String, Metabase)
     Private Shared ReadOnly _Classes() As String = {"IIsWebService", "IIsWebServer", "IIsWebVirtualDir", "IIsWebDirectory", _
                                                     "IIsFilters", "IIsFilter", "IIsApplicationPools", "IIsApplicationPool"}
+    ''' <summary>
+    ''' The properties that a node which doesn't set them takes from its nearest ancestor.
+    ''' </summary>
+    Private Shared ReadOnly _Inherited() As String = {"AppPoolId", "AppPoolIdentityType", "WamUserName", "WamUserPass", _
+                                                      "Enable32BitAppOnWin64", "AuthFlags", "AccessSSLFlags", "ScriptMaps"}
 
     Private ReadOnly _File As String
     Private ReadOnly _Document As XDocument
@@ -78,6 +83,21 @@ Friend NotInheritable Class Metabase
                                             E.@Location.StartsWith(Location & "/", StringComparison.OrdinalIgnoreCase)).Remove()
         Save()
     End Sub
+
+    ''' <summary>
+    ''' A property's values at a node, which need not exist yet. An inheritable property that the
+    ''' node doesn't set is read from its ancestors by Location, up to /LM/W3SVC: a directory's
+    ''' parent directories, the site's Root, the site, then the service.
+    ''' </summary>
+    Friend Function ReadValues(ByVal Location As String, ByVal Name As String) As List(Of Object)
+        Dim Target As XElement = Node(Location)
+        Do While (Target Is Nothing OrElse FindAttribute(Target, Name) Is Nothing) AndAlso _
+                Location.Length > "/LM/W3SVC".Length AndAlso _Inherited.Contains(Name, StringComparer.OrdinalIgnoreCase)
+            Location = Location.Substring(0, Location.LastIndexOf("/"c))
+            Target = Node(Location)
+        Loop
+        Return If(Target Is Nothing, New List(Of Object), ReadValues(Target, Name))
+    End Function
 
     Friend Shared Function ReadValues(ByVal Node As XElement, ByVal Name As String) As List(Of Object)
         Dim Values As New List(Of Object)

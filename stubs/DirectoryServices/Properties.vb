@@ -1,9 +1,15 @@
 ' Stand-in for the IIS metabase reached through ADSI: an entry's property cache.
 
 ''' <summary>
-''' Properties by name, ignoring case as ADSI does; each is read from the node on first use.
+''' Properties by name, ignoring case as ADSI does; each is read from the node on first use. A named
+''' flag, such as AuthAnonymous, is a bit of another property, such as AuthFlags.
 ''' </summary>
 Public Class PropertyCollection
+
+    Private Shared ReadOnly _Flags As New Dictionary(Of String, Tuple(Of String, Integer))(StringComparer.OrdinalIgnoreCase) From {
+        {"AuthAnonymous", Tuple.Create("AuthFlags", 1)}, {"AuthBasic", Tuple.Create("AuthFlags", 2)}, {"AuthNTLM", Tuple.Create("AuthFlags", 4)},
+        {"AccessSSL", Tuple.Create("AccessSSLFlags", 8)}, {"AccessRead", Tuple.Create("AccessFlags", 1)}, {"AccessWrite", Tuple.Create("AccessFlags", 2)},
+        {"AccessExecute", Tuple.Create("AccessFlags", 4)}, {"AccessScript", Tuple.Create("AccessFlags", 512)}}
 
     Private ReadOnly _Entry As DirectoryEntry
     Private ReadOnly _Cache As New Dictionary(Of String, PropertyValueCollection)(StringComparer.OrdinalIgnoreCase)
@@ -15,9 +21,13 @@ Public Class PropertyCollection
     Default Public ReadOnly Property Item(ByVal PropertyName As String) As PropertyValueCollection
         Get
             Dim Result As PropertyValueCollection = Nothing
+            Dim Flag As Tuple(Of String, Integer) = Nothing
+            If _Flags.TryGetValue(PropertyName, Flag) Then
+                Return New FlagValueCollection(Item(Flag.Item1), Flag.Item2)
+            End If
             If Not _Cache.TryGetValue(PropertyName, Result) Then
-                Dim Node As XElement = _Entry.Node()
-                Result = New PropertyValueCollection(If(Node Is Nothing, New List(Of Object), Metabase.ReadValues(Node, PropertyName)))
+                _Entry.Node()
+                Result = New PropertyValueCollection(_Entry.Metabase.ReadValues(_Entry.Location, PropertyName))
                 _Cache.Add(PropertyName, Result)
             End If
             Return Result
@@ -55,7 +65,7 @@ Public Class PropertyValueCollection
         Me.Values = Values
     End Sub
 
-    Public Property Value() As Object
+    Public Overridable Property Value() As Object
         Get
             Select Case Values.Count
                 Case 0
@@ -80,7 +90,7 @@ Public Class PropertyValueCollection
     ''' <summary>
     ''' Setting the item just past the last adds it.
     ''' </summary>
-    Default Public Property Item(ByVal Index As Integer) As Object
+    Default Public Overridable Property Item(ByVal Index As Integer) As Object
         Get
             Return Values(Index)
         End Get
@@ -103,5 +113,41 @@ Public Class PropertyValueCollection
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return Values.GetEnumerator()
     End Function
+
+End Class
+
+''' <summary>
+''' A named flag: True when its bit is set in the value of the property that holds it, and set by
+''' setting or clearing that bit there.
+''' </summary>
+Friend Class FlagValueCollection
+    Inherits PropertyValueCollection
+
+    Private ReadOnly _Holder As PropertyValueCollection
+    Private ReadOnly _Bit As Integer
+
+    Friend Sub New(ByVal Holder As PropertyValueCollection, ByVal Bit As Integer)
+        MyBase.New(New List(Of Object))
+        _Holder = Holder
+        _Bit = Bit
+    End Sub
+
+    Public Overrides Property Value() As Object
+        Get
+            Return (CInt(_Holder.Value) And _Bit) <> 0
+        End Get
+        Set(ByVal value As Object)
+            _Holder.Value = If(CBool(value), CInt(_Holder.Value) Or _Bit, CInt(_Holder.Value) And Not _Bit)
+        End Set
+    End Property
+
+    Default Public Overrides Property Item(ByVal Index As Integer) As Object
+        Get
+            Return Value
+        End Get
+        Set(ByVal value As Object)
+            Me.Value = value
+        End Set
+    End Property
 
 End Class
