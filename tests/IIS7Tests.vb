@@ -54,6 +54,11 @@ Public Class IIS7Tests
     <Fact>
     Public Sub J4_AddsAndRemovesSites()
         Using Manager As IWebServerManager = SampleMachine.OpenManager(7)
+            Dim HostFile As String = Path.Combine(SampleMachine.Root, "Windows/system32/inetsrv/config/applicationHost.config")
+            Dim Before As String = File.ReadAllText(HostFile)
+            Assert.Throws(Of COMException)(Function() Manager.AddSite("Intranet", "inetpub/intranet2", "http", 8082))
+            Manager.CommitChanges()
+            Assert.Equal(Before, File.ReadAllText(HostFile))
             Assert.Equal(2, Manager.Sites.Count)
             Manager.AddSite("Shop", "inetpub/shop2", "http", 8081, "", "shop.local")
             Manager.AddSite("Blog", "inetpub/blog", "https", 8443, "127.0.0.1")
@@ -125,6 +130,7 @@ Public Class IIS7Tests
             Assert.Equal({"/", "/shop"}, Site.Applications.Keys)
             Site.AddApplication("/blog", "inetpub/blog").ApplicationPoolName = "ShopPool"
             Site.AddApplication("/wiki", "inetpub/wiki")
+            Assert.Throws(Of COMException)(Function() Site.AddApplication("/wiki", "inetpub/wiki2"))
             Site.RemoveApplication("/shop")
             Manager.CommitChanges()
         End Using
@@ -145,6 +151,7 @@ Public Class IIS7Tests
             Assert.Equal({"/", "/images"}, Shop.VirtualDirectories.Keys)
             Shop.AddVirtualDirectory("/css", "inetpub/css")
             Shop.AddVirtualDirectory("/js", "inetpub/js")
+            Assert.Throws(Of COMException)(Function() Shop.AddVirtualDirectory("/js", "inetpub/js2"))
             Shop.RemoveVirtualDirectory("/images")
             Shop.RootVirtualDirectory.PhysicalPath = "inetpub/shop2"
             Manager.CommitChanges()
@@ -163,6 +170,7 @@ Public Class IIS7Tests
     Public Sub J9_AddsConfiguresAndRemovesApplicationPools()
         Using Manager As IWebServerManager = SampleMachine.OpenManager(7)
             Assert.True(Manager.ApplicationPools("ShopPool").Enable32BitMode)
+            Assert.Throws(Of COMException)(Function() Manager.AddApplicationPool("ShopPool"))
             Dim Blog As IApplicationPool = Manager.AddApplicationPool("BlogPool")
             Blog.ManagedRuntimeVersion = "v4.0"
             Blog.ManagedPipelineMode = ManagedPipelineMode.Classic
@@ -183,6 +191,7 @@ Public Class IIS7Tests
             Assert.Equal(ApplicationPoolProcessModelIdentityType.SpecificUser, Blog.ProcessModel.IdentityType)
             Assert.Equal({"blog", "secret"}, {Blog.ProcessModel.UserName, Blog.ProcessModel.Password})
             Assert.Equal(ManagedPipelineMode.Integrated, Manager.ApplicationPools("WikiPool").ManagedPipelineMode)
+            Assert.Equal("v4.0", Manager.ApplicationPools("WikiPool").ManagedRuntimeVersion)
         End Using
     End Sub
 
@@ -196,6 +205,13 @@ Public Class IIS7Tests
             Assert.Equal(RunningState.Stopped, Pool.Shutdown())
             Assert.Equal(RunningState.Started, Pool.Start())
             Assert.Equal(RunningState.Started, Pool.Recycle())
+            Manager.ApplicationPools("DefaultAppPool").Shutdown()
+
+            ' The running server keeps the states; a new manager sees them without a commit.
+            Using Other As IWebServerManager = Reopen()
+                Assert.Equal(RunningState.Started, Other.ApplicationPools("ShopPool").State)
+                Assert.Equal(RunningState.Stopped, Other.ApplicationPools("DefaultAppPool").State)
+            End Using
         End Using
     End Sub
 
@@ -236,11 +252,13 @@ Public Class IIS7Tests
             Assert.Equal({"GET", "HEAD", "POST"}, Asp.Verbs)
             Assert.Equal("%windir%/system32/inetsrv/asp.dll", Asp.ScriptProcessor)
 
+            ' Each level adds to those above it; the shop removes ASPClassic, its images clear them.
             Dim Shop As IApplication = Manager.DefaultSite.Applications("/shop")
-            Assert.Equal("SimpleHandlerFactory", Manager.DefaultSite.HandlerMappings.Single().Name)
-            Assert.Equal("WebServiceHandlerFactory", Shop.HandlerMappings.Single().Name)
+            Dim Server As String() = {"ASPClassic", "PageHandlerFactory-ISAPI-2.0", "StaticFile", "SimpleHandlerFactory"}
+            Assert.Equal(Server, Manager.DefaultSite.HandlerMappings.Select(Function(H) H.Name))
+            Assert.Equal(Server.Skip(1).Concat({"WebServiceHandlerFactory"}), Shop.HandlerMappings.Select(Function(H) H.Name))
             Assert.Equal("StaticImage", Shop.VirtualDirectories("/images").HandlerMappings.Single().Name)
-            Assert.Equal("StaticDocument", Manager.DefaultSite.RootApplication.VirtualDirectories("/docs").HandlerMappings.Single().Name)
+            Assert.Equal(Server.Concat({"StaticDocument"}), Manager.DefaultSite.RootApplication.VirtualDirectories("/docs").HandlerMappings.Select(Function(H) H.Name))
         End Using
     End Sub
 
@@ -252,7 +270,7 @@ Public Class IIS7Tests
             Assert.True(Filter.Enabled)
             Assert.False(Filter.EnableCache)
             Assert.Equal(Path.Combine(SampleMachine.Root, "Windows/Microsoft.NET/Framework/v2.0.50727/aspnet_filter.dll"), Filter.Library.FullName)
-            Assert.Empty(Manager.DefaultSite.IsapiFilters)
+            Assert.Equal(Filter.Name, Manager.DefaultSite.IsapiFilters.Single().Name)
 
             Dim Restrictions As List(Of IIsapiCgiRestriction) = Manager.IsapiCgiRestrictions
             Assert.Equal({"ASP.NET v2.0.50727", "Active Server Pages"}, Restrictions.Select(Function(R) R.Description))
@@ -271,7 +289,8 @@ Public Class IIS7Tests
     Public Sub J15_SetsRequestContentLengthLimits()
         Using Manager As IWebServerManager = SampleMachine.OpenManager(7)
             Dim Shop As IApplication = Manager.DefaultSite.Applications("/shop")
-            Assert.Equal(0, Manager.DefaultSite.RequestContentLengthLimit)
+            Assert.Equal(30000000, Manager.DefaultSite.RequestContentLengthLimit)
+            Assert.Equal(1000000, Manager.Sites("Intranet").RequestContentLengthLimit)
             Manager.DefaultSite.RequestContentLengthLimit = 1048576
             Shop.RequestContentLengthLimit = 2097152
             Shop.VirtualDirectories("/images").RequestContentLengthLimit = 4096

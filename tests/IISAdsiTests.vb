@@ -419,7 +419,6 @@ Public Class IISAdsiTests
         Windows.Enabled = True
         Windows.Apply(Unset)
         Assert.Equal(5, Unset.Properties("AuthFlags").Value)
-
     End Sub
 
     <Fact>

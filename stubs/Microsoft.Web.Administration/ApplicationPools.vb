@@ -34,19 +34,21 @@ Public Class ApplicationPoolCollection
     End Function
 
     Public Function Add(ByVal Name As String) As ApplicationPool
+        RefuseDuplicate(Name)
         Return AddElement(<add name=<%= Name %>/>)
     End Function
 
 End Class
 
 ''' <summary>
-''' Missing attributes read as IIS's defaults: 64-bit, Integrated, ApplicationPoolIdentity.
+''' What a pool doesn't set it reads from applicationPoolDefaults; what neither sets, as IIS's
+''' defaults: 64-bit, Integrated, ApplicationPoolIdentity.
 ''' </summary>
 Public Class ApplicationPool
     Inherits ConfigurationElement
 
     Friend Sub New(ByVal Element As XElement)
-        MyBase.New(Element)
+        MyBase.New(Element, Element.Parent.Elements("applicationPoolDefaults"))
     End Sub
 
     Public ReadOnly Property Name() As String
@@ -81,7 +83,7 @@ Public Class ApplicationPool
 
     Public ReadOnly Property ProcessModel() As ApplicationPoolProcessModel
         Get
-            Return New ApplicationPoolProcessModel(Child("processModel"))
+            Return New ApplicationPoolProcessModel(Child("processModel"), OuterChildren("processModel"))
         End Get
     End Property
 
@@ -113,9 +115,10 @@ End Class
 Public Class ApplicationPoolProcessModel
     Inherits ConfigurationElement
 
-    Friend Sub New(ByVal Element As XElement)
-        MyBase.New(Element)
+    Friend Sub New(ByVal Element As XElement, ByVal Outer As IEnumerable(Of XElement))
+        MyBase.New(Element, Outer)
     End Sub
+
 
     Public Property IdentityType() As ProcessModelIdentityType
         Get

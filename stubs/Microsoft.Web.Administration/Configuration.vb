@@ -12,17 +12,33 @@ Public Class Configuration
 
     Private ReadOnly _File As String
     Private ReadOnly _Document As XDocument
+    Private ReadOnly _Manager As ServerManager
+    ''' <summary>
+    ''' The path of a web.config, such as "Site/app"; Nothing for applicationHost.config, whose
+    ''' sections name their location.
+    ''' </summary>
+    Private ReadOnly _Path As String
     Private _Changed As Boolean
 
-    Friend Sub New(ByVal File As String)
+    Friend Sub New(ByVal Manager As ServerManager, ByVal File As String, ByVal Path As String)
+        _Manager = Manager
         _File = File
+        _Path = Path
         If IO.File.Exists(File) Then
             _Document = XDocument.Load(File)
         Else
             _Document = New XDocument(<configuration/>)
         End If
+        ' The file names the document's elements for the run state that the process keeps.
+        _Document.AddAnnotation(File)
         AddHandler _Document.Changed, Sub(Sender, E) _Changed = True
     End Sub
+
+    Friend ReadOnly Property Root() As XElement
+        Get
+            Return _Document.Root
+        End Get
+    End Property
 
     Public Function GetSection(ByVal SectionPath As String) As ConfigurationSection
         Return GetSection(SectionPath, Nothing)
@@ -30,17 +46,19 @@ Public Class Configuration
 
     ''' <summary>
     ''' The section inside the location of that path, or at the root for an empty path; made
-    ''' where it is missing.
+    ''' where it is missing. It reads as the effective section: what it doesn't set comes from the
+    ''' levels above it (ServerManager.Levels), while writes stay in it.
     ''' </summary>
     Public Function GetSection(ByVal SectionPath As String, ByVal LocationPath As String) As ConfigurationSection
-        Dim Parent As New ConfigurationElement(_Document.Root)
+        Dim Own As XElement = _Document.Root
         If Not String.IsNullOrEmpty(LocationPath) Then
-            Parent = New ConfigurationElement(Parent.Child("location", "path", LocationPath))
+            Own = New ConfigurationElement(Own).Child("location", "path", LocationPath)
         End If
+        Dim Parent As New ConfigurationElement(Own, _Manager.Levels(If(_Path, LocationPath)).TakeWhile(Function(Level) Level IsNot Own))
         For Each Name As String In SectionPath.Split("/"c)
             Parent = Parent.GetChildElement(Name)
         Next
-        Return New ConfigurationSection(Parent.Element)
+        Return New ConfigurationSection(Parent.Element, Parent.Outer)
     End Function
 
     Public ReadOnly Property RootSectionGroup() As SectionGroup
@@ -60,24 +78,33 @@ Public Class Configuration
 End Class
 
 ''' <summary>
-''' An element of a configuration file. Attributes are found ignoring case; a missing one reads as
-''' Nothing, and writing Nothing removes it.
+''' An element of a configuration file. Attributes are found ignoring case; one that it doesn't set
+''' reads as the innermost outer level's that does, or Nothing, and writing Nothing removes it.
 ''' </summary>
 Public Class ConfigurationElement
 
     Friend ReadOnly Element As XElement
+    ''' <summary>
+    ''' The same element at the outer configuration levels, outermost first.
+    ''' </summary>
+    Friend ReadOnly Outer As List(Of XElement)
+    Private Shared ReadOnly _RunStates As New Dictionary(Of String, ObjectState)(StringComparer.OrdinalIgnoreCase)
 
-    Friend Sub New(ByVal Element As XElement)
+    Friend Sub New(ByVal Element As XElement, Optional ByVal Outer As IEnumerable(Of XElement) = Nothing)
         Me.Element = Element
+        Me.Outer = If(Outer, Enumerable.Empty(Of XElement)()).ToList()
     End Sub
 
     Default Public Property Item(ByVal AttributeName As String) As Object
         Get
-            Dim Attribute As XAttribute = FindAttribute(AttributeName)
-            Return If(Attribute Is Nothing, Nothing, Attribute.Value)
+            For Each Level As XElement In Enumerable.Reverse(Outer.Concat({Element}))
+                Dim Attribute As XAttribute = FindAttribute(Level, AttributeName)
+                If Attribute IsNot Nothing Then Return Attribute.Value
+            Next
+            Return Nothing
         End Get
         Set(ByVal value As Object)
-            Dim Attribute As XAttribute = FindAttribute(AttributeName)
+            Dim Attribute As XAttribute = FindAttribute(Element, AttributeName)
             If Attribute IsNot Nothing Then AttributeName = Attribute.Name.LocalName
             If TypeOf value Is Boolean Then value = If(CBool(value), "true", "false")
             Element.SetAttributeValue(AttributeName, If(value Is Nothing, Nothing, Convert.ToString(value, CultureInfo.InvariantCulture)))
@@ -93,10 +120,17 @@ Public Class ConfigurationElement
     End Sub
 
     Public Function GetChildElement(ByVal ElementName As String) As ConfigurationElement
-        Return New ConfigurationElement(Child(ElementName))
+        Return New ConfigurationElement(Child(ElementName), OuterChildren(ElementName))
     End Function
 
-    Private Function FindAttribute(ByVal AttributeName As String) As XAttribute
+    ''' <summary>
+    ''' The children of that name at the outer levels, outermost first.
+    ''' </summary>
+    Friend Function OuterChildren(ByVal Name As String) As IEnumerable(Of XElement)
+        Return Outer.Select(Function(E) E.Element(Name)).Where(Function(E) E IsNot Nothing)
+    End Function
+
+    Private Shared Function FindAttribute(ByVal Element As XElement, ByVal AttributeName As String) As XAttribute
         Return Element.Attributes().FirstOrDefault(Function(A) String.Equals(A.Name.LocalName, AttributeName, StringComparison.OrdinalIgnoreCase))
     End Function
 
@@ -122,36 +156,36 @@ Public Class ConfigurationElement
     End Function
 
     ''' <summary>
-    ''' Site and pool state: Started unless the auto-start attribute is false, then whatever
-    ''' Start and Stop make it, for as long as the element is loaded.
+    ''' Site and pool state, which the running server keeps: Started unless the auto-start
+    ''' attribute is false, then whatever Start and Stop make it. Every manager in the process sees
+    ''' it, by configuration file and name.
     ''' </summary>
     Friend Property RunState(ByVal AutoStartAttribute As String) As ObjectState
         Get
-            Dim Holder As StateHolder = Element.Annotation(Of StateHolder)()
-            If Holder IsNot Nothing Then Return Holder.State
+            Dim Result As ObjectState
+            If _RunStates.TryGetValue(RunStateKey(AutoStartAttribute), Result) Then Return Result
             Return If(String.Equals(CStr(Me(AutoStartAttribute)), "false", StringComparison.OrdinalIgnoreCase), ObjectState.Stopped, ObjectState.Started)
         End Get
         Set(ByVal value As ObjectState)
-            Element.RemoveAnnotations(Of StateHolder)()
-            Element.AddAnnotation(New StateHolder With {.State = value})
+            _RunStates(RunStateKey(AutoStartAttribute)) = value
         End Set
     End Property
 
-    Private Class StateHolder
-        Public State As ObjectState
-    End Class
+    Private Function RunStateKey(ByVal AutoStartAttribute As String) As String
+        Return String.Join("|", Element.Document?.Annotation(Of String)(), AutoStartAttribute, Me("name"))
+    End Function
 
 End Class
 
 Public Class ConfigurationSection
     Inherits ConfigurationElement
 
-    Friend Sub New(ByVal Element As XElement)
-        MyBase.New(Element)
+    Friend Sub New(ByVal Element As XElement, ByVal Outer As IEnumerable(Of XElement))
+        MyBase.New(Element, Outer)
     End Sub
 
     Public Function GetCollection() As ConfigurationElementCollection
-        Return New ConfigurationElementCollection(Element)
+        Return New ConfigurationElementCollection(Element, Outer)
     End Function
 
 End Class
@@ -166,17 +200,33 @@ Public MustInherit Class ConfigurationElementCollectionBase(Of T As Configuratio
     Protected ReadOnly Parent As ConfigurationElement
     Private ReadOnly _ItemName As String, _KeyName As String
 
-    Friend Sub New(ByVal Parent As XElement, ByVal ItemName As String, ByVal KeyName As String)
-        Me.Parent = New ConfigurationElement(Parent)
+    Friend Sub New(ByVal Parent As XElement, ByVal ItemName As String, ByVal KeyName As String, Optional ByVal Outer As IEnumerable(Of XElement) = Nothing)
+        Me.Parent = New ConfigurationElement(Parent, Outer)
         _ItemName = ItemName
         _KeyName = KeyName
     End Sub
 
     Protected MustOverride Function Wrap(ByVal Item As XElement) As T
 
+    ''' <summary>
+    ''' The outer levels' entries first, then the parent's own. A clear element drops the entries
+    ''' before it, and a remove element those whose attributes match its own.
+    ''' </summary>
     Protected ReadOnly Property Items() As IEnumerable(Of XElement)
         Get
-            Return If(_ItemName Is Nothing, Parent.Element.Elements(), Parent.Element.Elements(_ItemName))
+            Dim Result As New List(Of XElement)
+            For Each Level As XElement In Parent.Outer.Concat({Parent.Element})
+                For Each Entry As XElement In Level.Elements()
+                    If Entry.Name = "clear" Then
+                        Result.Clear()
+                    ElseIf Entry.Name = "remove" Then
+                        Result.RemoveAll(Function(E) Entry.Attributes().All(Function(A) String.Equals(CStr(E.Attribute(A.Name)), A.Value, StringComparison.OrdinalIgnoreCase)))
+                    ElseIf _ItemName Is Nothing OrElse Entry.Name = _ItemName Then
+                        Result.Add(Entry)
+                    End If
+                Next
+            Next
+            Return Result
         End Get
     End Property
 
@@ -186,6 +236,13 @@ Public MustInherit Class ConfigurationElementCollectionBase(Of T As Configuratio
             Return If(Found Is Nothing, Nothing, Wrap(Found))
         End Get
     End Property
+
+    ''' <summary>
+    ''' IIS refuses an entry whose key another one has, and nothing changes.
+    ''' </summary>
+    Protected Sub RefuseDuplicate(ByVal Key As String)
+        If Me(Key) IsNot Nothing Then Throw New System.Runtime.InteropServices.COMException("Cannot add duplicate collection entry", &H800700B7)
+    End Sub
 
     Protected Function AddElement(ByVal Item As XElement) As T
         Parent.Element.Add(Item)
@@ -209,9 +266,10 @@ End Class
 Public Class ConfigurationElementCollection
     Inherits ConfigurationElementCollectionBase(Of ConfigurationElement)
 
-    Friend Sub New(ByVal Parent As XElement)
-        MyBase.New(Parent, Nothing, Nothing)
+    Friend Sub New(ByVal Parent As XElement, ByVal Outer As IEnumerable(Of XElement))
+        MyBase.New(Parent, Nothing, Nothing, Outer)
     End Sub
+
 
     Protected Overrides Function Wrap(ByVal Item As XElement) As ConfigurationElement
         Return New ConfigurationElement(Item)

@@ -38,20 +38,45 @@ Public NotInheritable Class ServerManager
     End Function
 
     Public Function GetApplicationHostConfiguration() As Configuration
-        Return Open(_ApplicationHostFile)
+        Return Open(_ApplicationHostFile, Nothing)
     End Function
 
     ''' <summary>
     ''' The web.config of the physical folder that the virtual path maps to in that site.
     ''' </summary>
     Public Function GetWebConfiguration(ByVal SiteName As String, ByVal VirtualPath As String) As Configuration
-        Return Open(Path.Combine(Sites(SiteName).MapPath(VirtualPath), "web.config"))
+        Return Open(Path.Combine(Sites(SiteName).MapPath(VirtualPath), "web.config"), (SiteName & VirtualPath).TrimEnd("/"c))
     End Function
 
-    Private Function Open(ByVal File As String) As Configuration
+    ''' <summary>
+    ''' The configuration levels of a path such as "Site/app/dir", outermost first: the root of
+    ''' applicationHost.config, its location for each prefix of the path ("Site", "Site/app", ...),
+    ''' then the web.config of each prefix's physical folder from the site root down, each folder
+    ''' once. An empty path has the root alone.
+    ''' </summary>
+    Friend Function Levels(ByVal LocationPath As String) As List(Of XElement)
+        Dim Host As XElement = GetApplicationHostConfiguration().Root
+        Dim Result As New List(Of XElement) From {Host}
+        If String.IsNullOrEmpty(LocationPath) Then Return Result
+
+        Dim Names() As String = LocationPath.Split("/"c)
+        Dim VirtualPaths As List(Of String) = Enumerable.Range(0, Names.Length).Select(Function(N) "/" & String.Join("/", Names, 1, N)).ToList()
+        For Each VirtualPath As String In VirtualPaths
+            Dim Prefix As String = (Names(0) & VirtualPath).TrimEnd("/"c)
+            Result.AddRange(Host.Elements("location").Where(Function(L) String.Equals(L.@path, Prefix, StringComparison.OrdinalIgnoreCase)))
+        Next
+        For Each VirtualPath As String In VirtualPaths
+            Dim WebConfig As XElement = GetWebConfiguration(Names(0), VirtualPath).Root
+            If Not Result.Contains(WebConfig) Then Result.Add(WebConfig)
+        Next
+        Return Result
+    End Function
+
+    Private Function Open(ByVal File As String, ByVal LocationPath As String) As Configuration
         Dim Result As Configuration = Nothing
         If Not _Configurations.TryGetValue(File, Result) Then
-            Result = New Configuration(File)
+            Result = New Configuration(Me, File, LocationPath)
+
             _Configurations.Add(File, Result)
         End If
         Return Result

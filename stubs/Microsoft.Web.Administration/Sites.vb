@@ -23,6 +23,7 @@ Public Class SiteCollection
     ''' virtual directory.
     ''' </summary>
     Public Function Add(ByVal Name As String, ByVal BindingProtocol As String, ByVal BindingInformation As String, ByVal PhysicalPath As String) As Site
+        RefuseDuplicate(Name)
         Dim Id As Long = 1
         For Each Existing As XElement In Items
             Id = Math.Max(Id, CLng(Existing.@id) + 1)
@@ -119,6 +120,7 @@ Public Class ApplicationCollection
     End Function
 
     Public Function Add(ByVal Path As String, ByVal PhysicalPath As String) As Application
+        RefuseDuplicate(Path)
         Return AddElement(<application path=<%= Path %>>
                               <virtualDirectory path="/" physicalPath=<%= PhysicalPath %>/>
                           </application>)
@@ -178,7 +180,9 @@ Public Class VirtualDirectoryCollection
     End Function
 
     Public Function Add(ByVal Path As String, ByVal PhysicalPath As String) As VirtualDirectory
+        RefuseDuplicate(Path)
         Return AddElement(<virtualDirectory path=<%= Path %> physicalPath=<%= PhysicalPath %>/>)
+
     End Function
 
 End Class
