@@ -140,6 +140,7 @@ Public Class IIS7Tests
             Assert.Equal({"/", "/blog", "/wiki"}, Site.Applications.Keys)
             Assert.Equal("DefaultAppPool", Site.RootApplication.ApplicationPoolName)
             Assert.Equal("ShopPool", Site.Applications("/BLOG").ApplicationPoolName)
+            Assert.Equal("DefaultAppPool", Site.Applications("/wiki").ApplicationPoolName)
             Assert.Equal("Default Web Site/wiki", Site.Applications("/wiki").FullPath)
         End Using
     End Sub

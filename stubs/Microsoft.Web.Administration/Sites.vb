@@ -128,13 +128,16 @@ Public Class ApplicationCollection
 
 End Class
 
+''' <summary>
+''' What an application doesn't set, such as its pool, it reads from sites/applicationDefaults.
+''' </summary>
 Public Class Application
     Inherits ConfigurationElement
 
     Private ReadOnly _Site As Site
 
     Friend Sub New(ByVal Site As Site, ByVal Element As XElement)
-        MyBase.New(Element)
+        MyBase.New(Element, Site.Element.Parent.Elements("applicationDefaults"))
         _Site = Site
     End Sub
 
@@ -144,12 +147,9 @@ Public Class Application
         End Get
     End Property
 
-    ''' <summary>
-    ''' Where the application names none, the pool of sites/applicationDefaults.
-    ''' </summary>
     Public Property ApplicationPoolName() As String
         Get
-            Return If(CStr(Me("applicationPool")), Element.Parent.Parent.Element("applicationDefaults")?.@applicationPool)
+            Return CStr(Me("applicationPool"))
         End Get
         Set(ByVal value As String)
             Me("applicationPool") = value
