@@ -189,9 +189,12 @@ Public Class IISAdsiTests
             Root.AddVirtualDirectory("/files1", "inetpub/files")
             Root.AddVirtualDirectory("/docsets", "inetpub/docsets")
             Root.AddVirtualDirectory("/docs/old", "inetpub/old")
+            Manager.DefaultSite.AddApplication("/docs/annual", "inetpub/annual")
+            Manager.DefaultSite.AddApplication("/docsets/live", "inetpub/live")
             Manager.CommitChanges()
             Root.RemoveVirtualDirectory("/docs")
             Shop.VirtualDirectories("/images").PhysicalPath = "inetpub/pictures"
+            Manager.DefaultSite.Applications("/docsets/live").ApplicationPoolName = "ShopPool"
             Manager.CommitChanges()
         End Using
 
@@ -200,6 +203,7 @@ Public Class IISAdsiTests
             Assert.Equal({"/", "/css", "/images", "/images/thumbs"}, Shop.VirtualDirectories.Keys.OrderBy(Function(K) K, StringComparer.Ordinal))
             Assert.Equal("inetpub/pictures", Shop.VirtualDirectories("/images").PhysicalPath)
             Assert.Equal({"/", "/files1", "/docsets"}, Manager.DefaultSite.RootApplication.VirtualDirectories.Keys)
+            Assert.Equal({"/", "/shop", "/docsets/live"}, Manager.DefaultSite.Applications.Keys)
         End Using
         Assert.Equal("inetpub/thumbs", Node("/LM/W3SVC/1/Root/shop/images/thumbs").@Path)
     End Sub

@@ -71,10 +71,11 @@ Namespace IISAdsi
             ' Nothing below; an unknown path throws.
             Dim VirtualDirectory As IISAdsiVirtualDirectory = DirectCast(VirtualDirectories(Path), IISAdsiVirtualDirectory)
 
-            ' The directories below it go with it, as its node's subtree does.
+            ' The directories and applications below it go with it, as its node's subtree does.
             For Each Key As String In _VirtualDirectories.Keys.Where(Function(K) K = Path OrElse K.StartsWith(Path & "/")).ToList()
                 _VirtualDirectories.Remove(Key)
             Next
+            SiteImplementation.RemoveApplicationsFromCache(VirtualDirectory.FullPath)
 
             ' A directory is never its own parent, as only whole-segment ancestors count.
             Dim ParentVirtualDirectoryEntry As DirectoryEntry = FindClosestParentVirtualDirectoryToComponent(VirtualDirectory.FullPath).VirtualDirectory

@@ -99,9 +99,7 @@ Namespace IISAdsi
             ' below. An unknown path throws KeyNotFoundException. Applications below it go with it,
             ' as its node's subtree does.
             Dim Application As IISAdsiApplication = CType(Me.Applications(Path), IISAdsiApplication)
-            For Each Key As String In _Applications.Keys.Where(Function(K) K.Equals(Path, StringComparison.OrdinalIgnoreCase) OrElse K.StartsWith(Path & "/", StringComparison.OrdinalIgnoreCase)).ToList()
-                _Applications.Remove(Key)
-            Next
+            RemoveApplicationsFromCache(Application.FullPath)
 
             Dim ApplicationSchemaClassName As String = Application.Application.SchemaClassName
             Dim Parent As DirectoryEntry = Me.FindClosestParentVirtualDirectoryToComponent(Application.FullPath).VirtualDirectory
@@ -112,6 +110,17 @@ Namespace IISAdsi
                 ' Ignore not found exceptions if the object is lazily removed before property cache is flushed
             End Try
 
+        End Sub
+
+        ''' <summary>
+        ''' Drops from the cache, if it is loaded, the applications at or below the given FullPath by
+        ''' whole segments, as their nodes go with a removed subtree.
+        ''' </summary>
+        Friend Sub RemoveApplicationsFromCache(ByVal ComponentFullPath As String)
+            If _Applications Is Nothing Then Return
+            For Each Key As String In _Applications.Keys.Where(Function(K) _Applications(K).FullPath.Equals(ComponentFullPath, StringComparison.OrdinalIgnoreCase) OrElse _Applications(K).FullPath.StartsWith(ComponentFullPath & "/", StringComparison.OrdinalIgnoreCase)).ToList()
+                _Applications.Remove(Key)
+            Next
         End Sub
 
         Public Overrides ReadOnly Property Bindings() As List(Of IBinding)
