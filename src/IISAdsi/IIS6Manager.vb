@@ -53,15 +53,7 @@ Namespace IISAdsi
         End Function
 
         Public Overrides Sub RemoveApplicationPool(ByVal Name As String)
-            If _ApplicationPools IsNot Nothing AndAlso _ApplicationPools.ContainsKey(Name) Then
-                _ApplicationPools.Remove(Name)
-            End If
-
-            Dim AppPoolEntry As DirectoryEntry = AppPoolsEntry.Children.Find(Name)
-
-            If AppPoolEntry IsNot Nothing Then
-                AppPoolsEntry.Children.Remove(AppPoolEntry)
-            End If
+            RemoveCachedNode(_ApplicationPools, AppPoolsEntry, Name)
         End Sub
 
         Private ReadOnly Property AppPoolsEntry() As DirectoryEntry

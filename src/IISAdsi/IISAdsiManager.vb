@@ -145,14 +145,22 @@ Namespace IISAdsi
         ''' The cache entry goes first, then the site's node under W3SVC, if there is one.
         ''' </summary>
         Public Overrides Sub RemoveSite(ByVal Identifier As String)
-            If _Sites IsNot Nothing AndAlso _Sites.ContainsKey(Identifier) Then
-                _Sites.Remove(Identifier)
+            RemoveCachedNode(_Sites, WebService, Identifier)
+        End Sub
+
+        ''' <summary>
+        ''' Drops Name from the cache, if it is loaded, then removes Parent's child node of that
+        ''' name, if there is one.
+        ''' </summary>
+        Protected Shared Sub RemoveCachedNode(Of T)(ByVal Cache As Dictionary(Of String, T), ByVal Parent As DirectoryEntry, ByVal Name As String)
+            If Cache IsNot Nothing Then
+                Cache.Remove(Name)
             End If
 
-            Dim Site As DirectoryEntry = WebService.Children.Find(Identifier)
+            Dim Node As DirectoryEntry = Parent.Children.Find(Name)
 
-            If Site IsNot Nothing Then
-                WebService.Children.Remove(Site)
+            If Node IsNot Nothing Then
+                Parent.Children.Remove(Node)
             End If
         End Sub
 
