@@ -29,6 +29,7 @@ Public Class IISAdsiTests
             Remote.Sites("2").ApplyDocumentFooterConfiguration(New DocumentFooterConfiguration With {.Enabled = True})
             Remote.CommitChanges()
         End Using
+        Assert.Throws(Of COMException)(Function() Factory.OpenRemoteManager("elsewhere").AddSite("Blog", "inetpub/blog", "http", 8082))
 
         Using Local As IWebServerManager = Factory.InstantiateManager()
             Assert.Equal(2, Local.Sites.Count)
@@ -205,7 +206,8 @@ Public Class IISAdsiTests
             Assert.Equal({"/", "/files1", "/docsets"}, Manager.DefaultSite.RootApplication.VirtualDirectories.Keys)
             Assert.Equal({"/", "/shop", "/docsets/live"}, Manager.DefaultSite.Applications.Keys)
         End Using
-        Assert.Equal("inetpub/thumbs", Node("/LM/W3SVC/1/Root/shop/images/thumbs").@Path)
+        Dim Thumbs As XElement = Node("/LM/W3SVC/1/Root/shop/images/thumbs")
+        Assert.Equal({"inetpub/thumbs", "513", "FALSE"}, {Thumbs.@Path, Thumbs.@AccessFlags, Thumbs.@EnableDirBrowsing})
     End Sub
 
     <Fact>

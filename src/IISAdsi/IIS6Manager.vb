@@ -25,6 +25,7 @@ Namespace IISAdsi
                         ' A repeated pool name would make Add throw.
                         _ApplicationPools.Add(appPoolApplicationPool.Name, appPoolApplicationPool)
                     Next
+                    AppPoolsEntries.Dispose()
                 End If
                 ' Callers get a copy, so adding or removing keys does not change the cache; the
                 ' pool objects are shared.

@@ -74,7 +74,7 @@ Namespace IISAdsi
             End If
 
             Dim IIsWebServerCompliantPath As String
-            Dim MachineName As String = "localhost"
+            Dim MachineName As String = Me.TargetServer
 
             ' IIsWebServer compliant path, not ADSI! (because IIsWebServer is a superset of it!)
             IIsWebServerCompliantPath = "IIS://" & MachineName & "/W3SVC"
@@ -93,6 +93,7 @@ Namespace IISAdsi
                         SiteId = CShort(ID + 1)
                     End If
                 End If
+                SiteEntry.Dispose()
             Next
 
             ' Create a new Web Server
@@ -129,6 +130,7 @@ Namespace IISAdsi
             VirtualRoot.CommitChanges()
 
             WebSite.CommitChanges()
+            SiteRoot.Dispose()
 
             ' The site is written, so a cache loaded now holds it; one loaded before takes it here.
             If _Sites Is Nothing Then
@@ -157,12 +159,23 @@ Namespace IISAdsi
                 Cache.Remove(Name)
             End If
 
-            Dim Node As DirectoryEntry = Parent.Children.Find(Name)
+            Dim Node As DirectoryEntry = FindChild(Parent, Name)
 
             If Node IsNot Nothing Then
                 Parent.Children.Remove(Node)
             End If
         End Sub
+
+        ''' <summary>
+        ''' Parent's child node of that name, or Nothing where there is none; ADSI's Find fails then.
+        ''' </summary>
+        Private Shared Function FindChild(ByVal Parent As DirectoryEntry, ByVal Name As String) As DirectoryEntry
+            Try
+                Return Parent.Children.Find(Name)
+            Catch ex As Runtime.InteropServices.COMException When ex.ErrorCode = &H80070003
+                Return Nothing
+            End Try
+        End Function
 
         ''' <summary>
         ''' Filters defined on the W3SVC node itself, loaded once and cached. A copy of the list is
@@ -337,11 +350,11 @@ Namespace IISAdsi
             VirtualDirectory.Properties("Path").Value = PhysicalPath
 
             VirtualDirectory.Properties("AuthAnonymous")(0) = True
-            VirtualDirectory.Properties("EnableDirBrowsing")(0) = True
+            VirtualDirectory.Properties("EnableDirBrowsing")(0) = False
             ' 1 Read 
             VirtualDirectory.Properties("AccessRead")(0) = True
-            VirtualDirectory.Properties("AccessExecute")(0) = True
-            VirtualDirectory.Properties("AccessWrite")(0) = True
+            VirtualDirectory.Properties("AccessExecute")(0) = False
+            VirtualDirectory.Properties("AccessWrite")(0) = False
             VirtualDirectory.Properties("AccessScript")(0) = True
             VirtualDirectory.Properties("AuthNTLM")(0) = False
             VirtualDirectory.Properties("EnableDefaultDoc")(0) = True
@@ -371,7 +384,7 @@ Namespace IISAdsi
         ''' </summary>
         Public Shared Function GetIsapiFiltersForComponent(ByVal Component As DirectoryEntry) As List(Of IIsapiFilter)
             Dim Filters As New List(Of IIsapiFilter)
-            Dim FiltersEntry As DirectoryEntry = Component.Children.Find("Filters")
+            Dim FiltersEntry As DirectoryEntry = FindChild(Component, "Filters")
 
             If FiltersEntry IsNot Nothing Then
                 For Each FilterEntry As DirectoryEntry In FiltersEntry.Children

@@ -29,7 +29,7 @@ Namespace IISAdsi
             Optional ByVal IPAddress As String = "", Optional ByVal HostHeader As String = "", Optional ByVal Secure As Boolean = False) As IISAdsiBinding
         Protected MustOverride Function CreateBinding(ByVal Site As IISAdsiSite, ByVal BindingMetabasePropertyRepresentation As String, ByVal Secure As Boolean) As IISAdsiBinding
         ''' <summary>
-        ''' The numeric value (0, 1 or 2, in declaration order) is passed to AppCreate, so the
+        ''' The numeric value (0, 1 or 2, in declaration order) is passed to AppCreate2, so the
         ''' members must not be reordered.
         ''' </summary>
         Protected MustOverride ReadOnly Property ProcessScope() As ApplicationProcessScope
@@ -83,7 +83,7 @@ Namespace IISAdsi
             Dim FullPath As String = Me.FullPath & Path
             Dim VirtualDirectory As DirectoryEntry = IISAdsiManager.CreateVirtualDirectory(Me, FullPath, PhysicalPath)
             VirtualDirectory.Properties("AppFriendlyName")(0) = IISAdsiManager.GetVirtualDirectoryNameFromPath(Path)
-            VirtualDirectory.Invoke("AppCreate", New Object() {Me.ProcessScope})
+            VirtualDirectory.Invoke("AppCreate2", New Object() {Me.ProcessScope})
 
             Dim NewApplication As IISAdsiApplication = Me.CreateApplication(Me, VirtualDirectory)
 
@@ -109,6 +109,7 @@ Namespace IISAdsi
             Catch ex As Exception
                 ' Ignore not found exceptions if the object is lazily removed before property cache is flushed
             End Try
+            Application.Dispose()
 
         End Sub
 
@@ -273,14 +274,18 @@ Namespace IISAdsi
         ''' </summary>
         Private Sub FindApplicationsFromDirectoryEntry(ByVal Component As DirectoryEntry, ByVal Applications As Dictionary(Of String, IApplication))
             For Each WindowsPath As DirectoryEntry In Component.Children
+                Dim Application As IISAdsiApplication = Nothing
                 If WindowsPath.SchemaClassName = "IIsWebVirtualDir" Then
                     If IISAdsiManager.IsApplication(WindowsPath) Then
-                        Dim Application As IISAdsiApplication = Me.CreateApplication(Me, WindowsPath)
+                        Application = Me.CreateApplication(Me, WindowsPath)
                         Applications.Add(Application.Path, Application)
                     End If
 
                     FindApplicationsFromDirectoryEntry(WindowsPath, Applications)
                 End If
+
+                ' Only an application keeps its entry.
+                If Application Is Nothing Then WindowsPath.Dispose()
             Next
 
         End Sub

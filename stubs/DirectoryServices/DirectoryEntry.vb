@@ -86,7 +86,7 @@ Public Class DirectoryEntry
     End Function
 
     ''' <summary>
-    ''' The ADSI methods that the library calls: Create, Put, SetInfo, AppCreate, Delete, start and
+    ''' The ADSI methods that the library calls: Create, Put, SetInfo, AppCreate2, Delete, start and
     ''' stop.
     ''' </summary>
     Public Function Invoke(ByVal MethodName As String, ByVal ParamArray Args() As Object) As Object
@@ -97,7 +97,8 @@ Public Class DirectoryEntry
                 Properties(CStr(Args(0))).Value = Args(1)
             Case "setinfo"
                 CommitChanges()
-            Case "appcreate"
+            Case "appcreate2"
+                ' The mode: 0 in process, 1 out of process, 2 pooled.
                 Properties("AppRoot").Value = _Location
                 Properties("AppIsolated").Value = CInt(Args(0))
             Case "delete"
@@ -156,11 +157,14 @@ Public Class DirectoryEntries
         _Parent.Metabase.Delete(Entry.Location)
     End Sub
 
+    ''' <summary>
+    ''' A missing child fails, as ADSI does.
+    ''' </summary>
     Public Function Find(ByVal Name As String) As DirectoryEntry
         For Each Child As DirectoryEntry In Me
             If String.Equals(Child.Name, Name, StringComparison.OrdinalIgnoreCase) Then Return Child
         Next
-        Return Nothing
+        Throw New COMException("The system cannot find the path specified.", &H80070003)
     End Function
 
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
