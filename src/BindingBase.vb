@@ -40,7 +40,8 @@ Public MustInherit Class BindingBase
 			Return String.IsNullOrEmpty(IPAddress)
 		End Get
 		Set(ByVal value As Boolean)
-			IPAddress = String.Empty
+			' False keeps the address, which the caller sets.
+			If value Then IPAddress = String.Empty
 		End Set
 	End Property
 

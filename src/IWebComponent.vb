@@ -32,6 +32,6 @@ Public Interface IWebComponent
     ''' <summary>
     ''' The ADSI virtual directory always reports 0 and ignores writes.
     ''' </summary>
-    Property RequestContentLengthLimit() As Integer
+    Property RequestContentLengthLimit() As Long
 
 End Interface

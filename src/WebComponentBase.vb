@@ -54,7 +54,7 @@ Public MustInherit Class WebComponentBase
         End Get
     End Property
 
-    Public MustOverride Property RequestContentLengthLimit() As Integer Implements IWebComponent.RequestContentLengthLimit
+    Public MustOverride Property RequestContentLengthLimit() As Long Implements IWebComponent.RequestContentLengthLimit
 
     ''' <summary>
     ''' Server is stored as given and returned unchanged by the Server property.

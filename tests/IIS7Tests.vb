@@ -82,7 +82,10 @@ Public Class IIS7Tests
         Using Manager As IWebServerManager = SampleMachine.OpenManager(7)
             Dim Site As IWebSite = Manager.Sites("Intranet")
             Assert.False(Site.HasHttpsBinding)
-            Site.AddBinding("http", 8090, "127.0.0.1", "wiki")
+            Site.AddBinding("http", 8090, "127.0.0.1", "wiki").BindsToAllAvailableIPAddresses = False
+            Dim V6 As IBinding = Site.AddBinding("http", 8095, "[::1]", "v6")
+            V6.Port = 8096
+            V6.IPAddress = "::2"
             Site.AddBinding("*:443:intranet", Hash, "MY")
             Site.AddBinding("*:8443:secure", Hash, "WebHosting", 1)
             Site.RemoveBinding(Site.Bindings.Single(Function(B) B.Protocol = "net.tcp"))
@@ -95,7 +98,8 @@ Public Class IIS7Tests
 
         Using Manager As IWebServerManager = Reopen()
             Dim Site As IWebSite = Manager.Sites("Intranet")
-            Assert.Equal(4, Site.Bindings.Count)
+            Assert.Equal(5, Site.Bindings.Count)
+            Assert.NotNull(Site.GetHttpBinding("http", 8096, "::2", "v6"))
             Assert.True(Site.HasHttpsBinding)
             Dim Https As IBinding = Site.GetArbitraryHttpsBinding()
             Assert.Equal(443, Https.Port)
@@ -106,6 +110,8 @@ Public Class IIS7Tests
             Dim Changed As IBinding = Site.GetHttpBinding("http", 8088, "", "intranet2")
             Assert.True(Changed.BindsToAllAvailableIPAddresses)
         End Using
+        Dim Sites As XElement = ReadFile("Windows/system32/inetsrv/config/applicationHost.config").Root.<system.applicationHost>.<sites>.Single()
+        Assert.Contains("[::2]:8096:v6", Sites...<binding>.Select(Function(B) B.@bindingInformation))
     End Sub
 
     <Fact>
@@ -121,6 +127,15 @@ Public Class IIS7Tests
             Assert.False(Manager.Sites("Intranet").RequireSSL)
         End Using
         Assert.Equal("Ssl", Location("Default Web Site").<system.webServer>.<security>.<access>.@sslFlags)
+
+        ' With other flags beside it, as IIS Manager writes them.
+        Using Admin As New Microsoft.Web.Administration.ServerManager()
+            Admin.GetApplicationHostConfiguration().GetSection("system.webServer/security/access", "Intranet")("sslFlags") = "Ssl, SslNegotiateCert"
+            Admin.CommitChanges()
+        End Using
+        Using Manager As IWebServerManager = Reopen()
+            Assert.True(Manager.Sites("Intranet").RequireSSL)
+        End Using
     End Sub
 
     <Fact>
@@ -295,6 +310,7 @@ Public Class IIS7Tests
             Manager.DefaultSite.RequestContentLengthLimit = 1048576
             Shop.RequestContentLengthLimit = 2097152
             Shop.VirtualDirectories("/images").RequestContentLengthLimit = 4096
+            Manager.Sites("Intranet").RequestContentLengthLimit = 3000000000L
             Manager.CommitChanges()
         End Using
 
@@ -303,6 +319,7 @@ Public Class IIS7Tests
             Assert.Equal(1048576, Manager.DefaultSite.RequestContentLengthLimit)
             Assert.Equal(2097152, Shop.RequestContentLengthLimit)
             Assert.Equal(4096, Shop.VirtualDirectories("/images").RequestContentLengthLimit)
+            Assert.Equal(3000000000L, Manager.Sites("Intranet").RequestContentLengthLimit)
         End Using
         Dim Sections = ReadFile("Windows/system32/inetsrv/config/applicationHost.config").Root.<configSections>.<sectionGroup>.<sectionGroup>.<section>
         Assert.Equal("Allow", Sections.Single().@overrideModeDefault)

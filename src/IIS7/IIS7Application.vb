@@ -107,11 +107,11 @@ Namespace IIS7
 		''' <summary>
 		''' Each get and set opens the application's web configuration again.
 		''' </summary>
-		Public Overrides Property RequestContentLengthLimit() As Integer
+		Public Overrides Property RequestContentLengthLimit() As Long
 			Get
 				Return IIS7Manager.GetRequestContentLengthLimit(Application.GetWebConfiguration())
 			End Get
-			Set(ByVal value As Integer)
+			Set(ByVal value As Long)
 				IIS7Server.SetRequestContentLengthLimit(Application.GetWebConfiguration(), value)
 			End Set
 		End Property

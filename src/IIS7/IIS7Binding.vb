@@ -39,6 +39,7 @@ Namespace IIS7
         Protected Overrides Sub OnIPAddressChanged(ByVal Address As System.Net.IPAddress)
             Dim IPAddressString As String = Address.ToString()
             If IPAddressString = "0.0.0.0" Then IPAddressString = "*"
+            If Address.AddressFamily = Sockets.AddressFamily.InterNetworkV6 Then IPAddressString = "[" & IPAddressString & "]"
             ModifyBinding(BindingInformationElement.IPAddress, IPAddressString)
         End Sub
 
@@ -96,10 +97,11 @@ Namespace IIS7
 
         ''' <summary>
         ''' Replaces one field and joins the fields again, e.g. setting Port to 8080 on "*:80:"
-        ''' gives "*:8080:". The string must split into exactly these three fields.
+        ''' gives "*:8080:". The string is split at its last two colons, as an IPv6 address, such
+        ''' as "[::1]", holds colons of its own.
         ''' </summary>
         Private Sub ModifyBinding(ByVal Element As BindingInformationElement, ByVal Value As Object)
-            Dim BindingInformation() As String = _Binding.BindingInformation.Split(":".ToCharArray())
+            Dim BindingInformation() As String = Text.RegularExpressions.Regex.Split(_Binding.BindingInformation, ":(?=[^:]*(?::[^:]*)?$)")
             BindingInformation(CInt(Element)) = Value.ToString()
             _Binding.BindingInformation = String.Join(":", BindingInformation)
         End Sub

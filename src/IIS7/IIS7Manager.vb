@@ -263,7 +263,7 @@ Public Class IIS7Manager
     ''' <summary>
     ''' Reads requestLimits/maxAllowedContentLength from whichever configuration is passed in.
     ''' </summary>
-    Public Shared Function GetRequestContentLengthLimit(ByVal Config As Configuration) As Integer
+    Public Shared Function GetRequestContentLengthLimit(ByVal Config As Configuration) As Long
         Dim Section As ConfigurationSection = Config.GetSection("system.webServer/security/requestFiltering")
 
         Dim LimitsElement As ConfigurationElement = Section.GetChildElement("requestLimits")
@@ -274,7 +274,7 @@ Public Class IIS7Manager
     ''' <summary>
     ''' Writes the limit into the given configuration.
     ''' </summary>
-    Public Sub SetRequestContentLengthLimit(ByVal Config As Configuration, ByVal Value As Integer)
+    Public Sub SetRequestContentLengthLimit(ByVal Config As Configuration, ByVal Value As Long)
 
         Dim Section As ConfigurationSection = Config.GetSection("system.webServer/security/requestFiltering")
 

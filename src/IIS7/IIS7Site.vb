@@ -171,7 +171,8 @@ Public Class IIS7Site
             Dim Config As Configuration = IIS7Server.IIS7Server.GetApplicationHostConfiguration
             ' Reads the access section at this site's FullPath location in applicationHost.
             Dim ConfigSection As ConfigurationSection = Config.GetSection("system.webServer/security/access", Me.FullPath)
-            Return ConfigSection("sslFlags") = "Ssl"
+            ' The flags read as a number, and Ssl is 8 in it.
+            Return (CInt(ConfigSection("sslFlags")) And 8) = 8
         End Get
         Set(ByVal value As Boolean)
             Dim IIS7Server As IIS7Manager = Me.Server
@@ -254,11 +255,11 @@ Public Class IIS7Site
 
     End Sub
 
-    Public Overrides Property RequestContentLengthLimit() As Integer
+    Public Overrides Property RequestContentLengthLimit() As Long
         Get
             Return IIS7Manager.GetRequestContentLengthLimit(Site.GetWebConfiguration)
         End Get
-        Set(ByVal value As Integer)
+        Set(ByVal value As Long)
             ' Also sets requestFiltering's overrideModeDefault to Allow in applicationHost.
             Me.IIS7Server.SetRequestContentLengthLimit(Site.GetWebConfiguration, value)
         End Set

@@ -63,11 +63,11 @@ Public Class IIS7VirtualDirectory
 
     End Sub
 
-    Public Overrides Property RequestContentLengthLimit() As Integer
+    Public Overrides Property RequestContentLengthLimit() As Long
         Get
             Return IIS7Manager.GetRequestContentLengthLimit(WebConfiguration)
         End Get
-        Set(ByVal value As Integer)
+        Set(ByVal value As Long)
             Me.IIS7Server.SetRequestContentLengthLimit(WebConfiguration, value)
         End Set
     End Property

@@ -136,11 +136,11 @@ Namespace IISAdsi
 
 #Region "  IRequestLimitsContainer  "
 
-        Public Overrides Property RequestContentLengthLimit() As Integer
+        Public Overrides Property RequestContentLengthLimit() As Long
             Get
                 Return 0
             End Get
-            Set(ByVal value As Integer)
+            Set(ByVal value As Long)
 
             End Set
         End Property

@@ -240,11 +240,11 @@ Namespace IISAdsi
             End If
         End Sub
 
-        Public Overrides Property RequestContentLengthLimit() As Integer
+        Public Overrides Property RequestContentLengthLimit() As Long
             Get
                 Return 0
             End Get
-            Set(ByVal Value As Integer)
+            Set(ByVal Value As Long)
             End Set
         End Property
 

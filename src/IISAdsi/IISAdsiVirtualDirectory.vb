@@ -89,11 +89,11 @@ Public Class IISAdsiVirtualDirectory
     ''' <summary>
     ''' Always 0. Writes are ignored.
     ''' </summary>
-    Public Overrides Property RequestContentLengthLimit() As Integer
+    Public Overrides Property RequestContentLengthLimit() As Long
         Get
             Return 0
         End Get
-        Set(ByVal value As Integer)
+        Set(ByVal value As Long)
         End Set
     End Property
 

@@ -89,6 +89,13 @@ Public Class ConfigurationElement
     ''' </summary>
     Friend ReadOnly Outer As List(Of XElement)
     Private Shared ReadOnly _RunStates As New Dictionary(Of String, ObjectState)(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>
+    ''' The flags attributes that the library reads, by element and attribute: as in IIS, they read
+    ''' as the number that their named flags add up to.
+    ''' </summary>
+    Private Shared ReadOnly _Flags As New Dictionary(Of String, Dictionary(Of String, Integer))(StringComparer.OrdinalIgnoreCase) From {
+        {"access/sslFlags", New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase) From {
+            {"None", 0}, {"Ssl", 8}, {"SslNegotiateCert", 32}, {"SslRequireCert", 64}, {"SslMapCert", 128}, {"Ssl128", 256}}}}
 
     Friend Sub New(ByVal Element As XElement, Optional ByVal Outer As IEnumerable(Of XElement) = Nothing)
         Me.Element = Element
@@ -99,6 +106,10 @@ Public Class ConfigurationElement
         Get
             For Each Level As XElement In Enumerable.Reverse(Outer.Concat({Element}))
                 Dim Attribute As XAttribute = FindAttribute(Level, AttributeName)
+                Dim Flags As Dictionary(Of String, Integer) = Nothing
+                If Attribute IsNot Nothing AndAlso _Flags.TryGetValue(Level.Name.LocalName & "/" & Attribute.Name.LocalName, Flags) Then
+                    Return Attribute.Value.Split(","c).Where(Function(F) F.Trim() <> "").Sum(Function(F) Flags(F.Trim()))
+                End If
                 If Attribute IsNot Nothing Then Return Attribute.Value
             Next
             Return Nothing

@@ -245,7 +245,8 @@ Public Class BindingCollection
 End Class
 
 ''' <summary>
-''' bindingInformation is "address:port:host", the address "*" or empty for every address.
+''' bindingInformation is "address:port:host", the address "*" or empty for every address, and an
+''' IPv6 address in brackets, such as "[::1]:80:".
 ''' </summary>
 Public Class Binding
     Inherits ConfigurationElement
@@ -276,19 +277,26 @@ Public Class Binding
         Get
             If Not (String.Equals(Protocol, "http", StringComparison.OrdinalIgnoreCase) OrElse _
                     String.Equals(Protocol, "https", StringComparison.OrdinalIgnoreCase)) Then Return Nothing
-            Dim Fields() As String = BindingInformation.Split(":"c)
+            Dim Fields() As String = SplitInformation()
             Dim Address As IPAddress = IPAddress.Any
-            If Fields(0) <> "*" AndAlso Fields(0) <> "" Then Address = IPAddress.Parse(Fields(0))
+            If Fields(0) <> "*" AndAlso Fields(0) <> "" Then Address = IPAddress.Parse(Fields(0).Trim("["c, "]"c))
             Return New IPEndPoint(Address, Integer.Parse(Fields(1)))
         End Get
     End Property
 
     Public ReadOnly Property Host() As String
         Get
-            Dim Fields() As String = BindingInformation.Split(":"c)
+            Dim Fields() As String = SplitInformation()
             Return If(Fields.Length > 2, Fields(2), String.Empty)
         End Get
     End Property
+
+    ''' <summary>
+    ''' Split at the last two colons, as the address may hold colons of its own.
+    ''' </summary>
+    Private Function SplitInformation() As String()
+        Return Text.RegularExpressions.Regex.Split(BindingInformation, ":(?=[^:]*(?::[^:]*)?$)")
+    End Function
 
     ''' <summary>
     ''' Kept as hexadecimal text in certificateHash.
