@@ -106,11 +106,13 @@ Public Class ConfigurationElement
         Get
             For Each Level As XElement In Enumerable.Reverse(Outer.Concat({Element}))
                 Dim Attribute As XAttribute = FindAttribute(Level, AttributeName)
-                Dim Flags As Dictionary(Of String, Integer) = Nothing
-                If Attribute IsNot Nothing AndAlso _Flags.TryGetValue(Level.Name.LocalName & "/" & Attribute.Name.LocalName, Flags) Then
-                    Return Attribute.Value.Split(","c).Where(Function(F) F.Trim() <> "").Sum(Function(F) Flags(F.Trim()))
+                If Attribute IsNot Nothing Then
+                    Dim Flags As Dictionary(Of String, Integer) = Nothing
+                    If _Flags.TryGetValue(Level.Name.LocalName & "/" & Attribute.Name.LocalName, Flags) Then
+                        Return Attribute.Value.Split(","c).Where(Function(F) F.Trim() <> "").Sum(Function(F) Flags(F.Trim()))
+                    End If
+                    Return Attribute.Value
                 End If
-                If Attribute IsNot Nothing Then Return Attribute.Value
             Next
             Return Nothing
         End Get
