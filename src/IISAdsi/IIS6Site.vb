@@ -29,8 +29,6 @@ Namespace IISAdsi
             MyBase.New(ServerManager, Site)
         End Sub
 
-#Region "  cr905 "
-
         ''' <summary>
         ''' Tells the shared base to use the pooled process scope for applications on this server
         ''' version.
@@ -40,8 +38,6 @@ Namespace IISAdsi
                 Return ApplicationProcessScope.Pooled
             End Get
         End Property
-
-#End Region
 
     End Class
 
