@@ -23,8 +23,6 @@ Public Class IIS7ManagerFactory
     ''' </summary>
     Public Function CreateAuthenticationMethodConfiguration(ByVal Method As WebServerManagement.AuthenticationMethod) As IAuthenticationMethodConfiguration Implements IWebServerManagerFactory.CreateAuthenticationMethodConfiguration
 
-        Dim Configuration As IAuthenticationMethodConfiguration = Nothing
-
         Select Case Method
             Case WebServerManagement.AuthenticationMethod.Anonymous
                 Return New IIS7AnonymousAuthenticationConfiguration

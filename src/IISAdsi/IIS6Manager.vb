@@ -20,8 +20,8 @@ Namespace IISAdsi
                 If (_ApplicationPools Is Nothing) Then
                     _ApplicationPools = New Dictionary(Of String, IApplicationPool)
                     Dim AppPoolsEntries As DirectoryEntry = AppPoolsEntry
-                    For Each AppPool As Object In AppPoolsEntries.Children
-                        Dim appPoolApplicationPool As New IIS6ApplicationPool(DirectCast(AppPool, DirectoryEntry), Me)
+                    For Each AppPool As DirectoryEntry In AppPoolsEntries.Children
+                        Dim appPoolApplicationPool As New IIS6ApplicationPool(AppPool, Me)
                         ' A repeated pool name would make Add throw.
                         _ApplicationPools.Add(appPoolApplicationPool.Name, appPoolApplicationPool)
                     Next

@@ -16,11 +16,8 @@ Namespace IISAdsi
 
         Public Overrides ReadOnly Property Path() As String
             Get
-                Dim Result As String = Application.Path
-
                 ' Turns the entry's ADSI path into a path relative to its site.
-                Result = IISAdsiManager.GetComponentPathRelativeToSiteFromAdsiPath(Result)
-                Return Result
+                Return IISAdsiManager.GetComponentPathRelativeToSiteFromAdsiPath(Application.Path)
             End Get
         End Property
 

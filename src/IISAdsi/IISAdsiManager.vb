@@ -106,7 +106,6 @@ Namespace IISAdsi
             WebSite.Invoke("Put", "KeyType", "IIsWebServer")
 
             ' Set the Port
-            Dim SiteDetails As String = ""
             ' The format is IP:Port:HostHeader with the IP field left empty. Port 80 with no host
             ' header gives ":80:".
             WebSite.Invoke("Put", "ServerBindings", ":" & Port & ":" & HostHeader)

@@ -9,8 +9,6 @@ Namespace IISAdsi
         ''' Only Anonymous, Windows and Basic are supported. Any other method throws.
         ''' </summary>
         Public Function CreateAuthenticationMethodConfiguration(ByVal Method As WebServerManagement.AuthenticationMethod) As IAuthenticationMethodConfiguration Implements IWebServerManagerFactory.CreateAuthenticationMethodConfiguration
-            Dim Config As IAuthenticationMethodConfiguration = Nothing
-
             Select Case Method
                 Case WebServerManagement.AuthenticationMethod.Anonymous
                     Return New IISAdsiAnonymousAuthenticationConfiguration()

@@ -20,8 +20,6 @@ Public Class IISAdsiVirtualDirectory
             ' below.
             Dim ComponentPath As String = IISAdsiManager.GetComponentPathRelativeToSiteFromAdsiPath(VirtualDirectory.Path)
 
-            Path = ComponentPath
-
             ' Example: app "/app", entry "/app/images" gives "/images"; entry "/app" itself gives
             ' "/". Under the root application "/", entry "/images" gives "/images".
             If ComponentPath = ApplicationImplementation.Path Then
