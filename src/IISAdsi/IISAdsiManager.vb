@@ -20,8 +20,8 @@ Namespace IISAdsi
         Private _IsapiFilters As List(Of IIsapiFilter)
 
         ''' <summary>
-        ''' These bits match the third field of a ScriptMaps entry. GetScriptMapsForComponent tests
-        ''' the same values, 1 and 4, so keep both in step.
+        ''' These bits match the third field of a ScriptMaps entry, as GetScriptMapsForComponent reads
+        ''' it and SetScriptMapsForComponent writes it.
         ''' </summary>
         <Flags()> _
         Private Enum ScriptMapFlags
@@ -420,8 +420,8 @@ Namespace IISAdsi
                         Map.ScriptProcessor = New FileInfo(ScriptMapTokens(1).Trim())
                         Flags = 0
                         If Integer.TryParse(ScriptMapTokens(2).Trim(), Flags) Then
-                            Map.ExecuteWithScriptPermission = (Flags And 1) = 1
-                            Map.CheckPathInfo = (Flags And 4) = 4
+                            Map.ExecuteWithScriptPermission = (Flags And ScriptMapFlags.Script) = ScriptMapFlags.Script
+                            Map.CheckPathInfo = (Flags And ScriptMapFlags.CheckPathInfo) = ScriptMapFlags.CheckPathInfo
                         End If
 
                         For CurrentToken = 3 To ScriptMapTokens.Length - 1
