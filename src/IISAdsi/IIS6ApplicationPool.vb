@@ -19,21 +19,21 @@ Namespace IISAdsi
 
         Public ReadOnly Property Enable32BitMode() As Boolean Implements IApplicationPool.Enable32BitMode
             Get
-                Dim Is64BitProcess As Boolean
+                Dim Enable32BitAppOnWin64 As Boolean
 
                 ' A 4-byte pointer means this process is 32-bit, so the pool is reported as 32-bit
                 ' without reading the metabase.
                 Dim Result As Boolean = (IntPtr.Size = 4)
 
-                Is64BitProcess = False
+                Enable32BitAppOnWin64 = False
 
                 If Not Result Then
                     ' Only in a 64-bit process does the pool's Enable32BitAppOnWin64 flag decide
                     ' the result.
-                    Is64BitProcess = ApplicationPool.Properties("Enable32BitAppOnWin64").Value
+                    Enable32BitAppOnWin64 = ApplicationPool.Properties("Enable32BitAppOnWin64").Value
                 End If
 
-                Return Result Or Is64BitProcess
+                Return Result Or Enable32BitAppOnWin64
             End Get
         End Property
 
@@ -58,8 +58,8 @@ Namespace IISAdsi
                 For Each Site As IWebSite In Server.Sites.Values
                     For Each Application As IApplication In Site.Applications.Values
                         If (Application.ApplicationPoolName = Name) Then
-                            For Each sm As ScriptMap In Application.ScriptMaps
-                                sm.ScriptProcessor = New IO.FileInfo(Regex.Replace(sm.ScriptProcessor.FullName, "([\\/]Framework(64)?[\\/])v\d+\.\d+\.\d+(?=[\\/])", "${1}" & Folder, RegexOptions.IgnoreCase))
+                            For Each Map As ScriptMap In Application.ScriptMaps
+                                Map.ScriptProcessor = New IO.FileInfo(Regex.Replace(Map.ScriptProcessor.FullName, "([\\/]Framework(64)?[\\/])v\d+\.\d+\.\d+(?=[\\/])", "${1}" & Folder, RegexOptions.IgnoreCase))
                             Next
                         End If
                     Next
@@ -76,7 +76,7 @@ Namespace IISAdsi
         ''' returned.
         ''' </summary>
         Private Function DetermineManagedRuntimeVersion() As String
-            Dim version As String = String.Empty
+            Dim Version As String = String.Empty
 
 
             ' Walks every site and application of the server, so the first call can load all of
@@ -84,21 +84,21 @@ Namespace IISAdsi
             For Each Site As IWebSite In Server.Sites.Values
                 For Each Application As IApplication In Site.Applications.Values
                     If (Application.ApplicationPoolName = Name) Then
-                        For Each sm As ScriptMap In Application.ScriptMaps
-                            If (sm.Extension = ".aspx") Then
-                                If (sm.ScriptProcessor.FullName.Contains("v2.0")) Then
-                                    version = "v2.0"
+                        For Each Map As ScriptMap In Application.ScriptMaps
+                            If (Map.Extension = ".aspx") Then
+                                If (Map.ScriptProcessor.FullName.Contains("v2.0")) Then
+                                    Version = "v2.0"
                                 Else
-                                    version = "v4.0"
+                                    Version = "v4.0"
                                 End If
-                                Return version
+                                Return Version
                             End If
                         Next
                     End If
                 Next
             Next
 
-            Return version
+            Return Version
         End Function
 
         ''' <summary>

@@ -14,19 +14,20 @@ Namespace IISAdsi
         Public Overrides Property CertificateHash() As Byte()
             Get
                 ' SSLCertHash holds hex-digit strings, each turned into one byte, e.g. "1F"
-                ' becomes 31. If the property is unset, ba is Nothing and reading Length throws.
-                Dim ba As Object() = SiteImplementation.Properties("SSLCertHash").Value
-                Dim bytes(ba.Length - 1) As Byte
+                ' becomes 31. If the property is unset, HashDigits is Nothing and reading Length
+                ' throws.
+                Dim HashDigits As Object() = SiteImplementation.Properties("SSLCertHash").Value
+                Dim Hash(HashDigits.Length - 1) As Byte
 
                 Dim Index As Integer = 0
 
-                For Each b As String In ba
-                    bytes(Index) = Convert.ToByte(b, 16)
+                For Each Digit As String In HashDigits
+                    Hash(Index) = Convert.ToByte(Digit, 16)
 
                     Index += 1
                 Next
 
-                Return bytes
+                Return Hash
             End Get
             Set(ByVal value As Byte())
                 SiteImplementation.Properties("SSLCertHash").Value = Array.ConvertAll(value, Function(b) b.ToString("X2"))

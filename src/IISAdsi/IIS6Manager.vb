@@ -19,13 +19,13 @@ Namespace IISAdsi
             Get
                 If (_ApplicationPools Is Nothing) Then
                     _ApplicationPools = New Dictionary(Of String, IApplicationPool)
-                    Dim AppPoolsEntries As DirectoryEntry = AppPoolsEntry
-                    For Each AppPool As DirectoryEntry In AppPoolsEntries.Children
-                        Dim appPoolApplicationPool As New IIS6ApplicationPool(AppPool, Me)
+                    Dim PoolsEntry As DirectoryEntry = AppPoolsEntry
+                    For Each AppPool As DirectoryEntry In PoolsEntry.Children
+                        Dim ApplicationPool As New IIS6ApplicationPool(AppPool, Me)
                         ' A repeated pool name would make Add throw.
-                        _ApplicationPools.Add(appPoolApplicationPool.Name, appPoolApplicationPool)
+                        _ApplicationPools.Add(ApplicationPool.Name, ApplicationPool)
                     Next
-                    AppPoolsEntries.Dispose()
+                    PoolsEntry.Dispose()
                 End If
                 ' Callers get a copy, so adding or removing keys does not change the cache; the
                 ' pool objects are shared.

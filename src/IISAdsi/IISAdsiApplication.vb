@@ -50,9 +50,9 @@ Namespace IISAdsi
 
         Public Overrides Function AddVirtualDirectory(ByVal Path As String, ByVal PhysicalPath As String) As IVirtualDirectory
 
-            Dim NewChildren As DirectoryEntry = IISAdsiManager.CreateVirtualDirectory(Me, Me.FullPath & Path, PhysicalPath)
+            Dim NewEntry As DirectoryEntry = IISAdsiManager.CreateVirtualDirectory(Me, Me.FullPath & Path, PhysicalPath)
 
-            Dim VirtualDirectory As New IISAdsiVirtualDirectory(Me, NewChildren)
+            Dim VirtualDirectory As New IISAdsiVirtualDirectory(Me, NewEntry)
 
             ' If the cache is not loaded yet it is left alone, and its first load builds it from
             ' the entry's children.
@@ -150,13 +150,13 @@ Namespace IISAdsi
         ''' and application entries are skipped together with everything beneath them.
         ''' </summary>
         Private Sub FindVirtualDirectoriesFromDirectoryEntry(ByVal Component As DirectoryEntry, ByVal VirtualDirectories As Dictionary(Of String, IVirtualDirectory))
-            For Each ADirectoryEntry As DirectoryEntry In Component.Children
-                If (ADirectoryEntry.SchemaClassName = "IIsWebVirtualDir") Then
-                    If (Not IISAdsiManager.IsApplication(ADirectoryEntry)) Then
-                        Dim VirtualDirectory As New IISAdsiVirtualDirectory(Me, ADirectoryEntry)
+            For Each ChildEntry As DirectoryEntry In Component.Children
+                If (ChildEntry.SchemaClassName = "IIsWebVirtualDir") Then
+                    If (Not IISAdsiManager.IsApplication(ChildEntry)) Then
+                        Dim VirtualDirectory As New IISAdsiVirtualDirectory(Me, ChildEntry)
                         VirtualDirectories.Add(VirtualDirectory.Path, VirtualDirectory)
 
-                        FindVirtualDirectoriesFromDirectoryEntry(ADirectoryEntry, VirtualDirectories)
+                        FindVirtualDirectoriesFromDirectoryEntry(ChildEntry, VirtualDirectories)
                     End If
                 End If
             Next

@@ -244,12 +244,12 @@ Namespace IISAdsi
             ' A missing AppRoot comes back as Nothing, and the check below then returns False.
             Dim AppRoot As String = CType(Directory.Properties("AppRoot").Value, String)
             If Not String.IsNullOrEmpty(AppRoot) Then
-                Dim r As New Regex("/w3svc/(.*)$", RegexOptions.IgnoreCase)
-                Dim m1 As Match = r.Match(AppRoot)
-                Dim m2 As Match = r.Match(Directory.Path)
+                Dim ServicePathPattern As New Regex("/w3svc/(.*)$", RegexOptions.IgnoreCase)
+                Dim AppRootMatch As Match = ServicePathPattern.Match(AppRoot)
+                Dim PathMatch As Match = ServicePathPattern.Match(Directory.Path)
 
-                If m1.Success And m2.Success Then
-                    If String.Compare(m1.Groups(1).Value, m2.Groups(1).Value, True) = 0 Then
+                If AppRootMatch.Success And PathMatch.Success Then
+                    If String.Compare(AppRootMatch.Groups(1).Value, PathMatch.Groups(1).Value, True) = 0 Then
                         IsApp = True
                     End If
                 End If
@@ -284,10 +284,10 @@ Namespace IISAdsi
         ''' </summary>
         Public Shared Function GetComponentPathRelativeToSiteFromAdsiPath(ByVal AdsiPath As String) As String
             Dim RelativePath As String = String.Empty
-            Dim r As New Regex("/w3svc/\d+/root(.*)$", RegexOptions.IgnoreCase)
+            Dim SitePathPattern As New Regex("/w3svc/\d+/root(.*)$", RegexOptions.IgnoreCase)
             Dim Match As Match
 
-            Match = r.Match(AdsiPath)
+            Match = SitePathPattern.Match(AdsiPath)
             If Match.Success Then
                 RelativePath = Match.Groups(1).Value
             End If

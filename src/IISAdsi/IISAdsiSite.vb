@@ -273,19 +273,19 @@ Namespace IISAdsi
         ''' everything below them, are never visited.
         ''' </summary>
         Private Sub FindApplicationsFromDirectoryEntry(ByVal Component As DirectoryEntry, ByVal Applications As Dictionary(Of String, IApplication))
-            For Each WindowsPath As DirectoryEntry In Component.Children
+            For Each ChildEntry As DirectoryEntry In Component.Children
                 Dim Application As IISAdsiApplication = Nothing
-                If WindowsPath.SchemaClassName = "IIsWebVirtualDir" Then
-                    If IISAdsiManager.IsApplication(WindowsPath) Then
-                        Application = Me.CreateApplication(Me, WindowsPath)
+                If ChildEntry.SchemaClassName = "IIsWebVirtualDir" Then
+                    If IISAdsiManager.IsApplication(ChildEntry) Then
+                        Application = Me.CreateApplication(Me, ChildEntry)
                         Applications.Add(Application.Path, Application)
                     End If
 
-                    FindApplicationsFromDirectoryEntry(WindowsPath, Applications)
+                    FindApplicationsFromDirectoryEntry(ChildEntry, Applications)
                 End If
 
                 ' Only an application keeps its entry.
-                If Application Is Nothing Then WindowsPath.Dispose()
+                If Application Is Nothing Then ChildEntry.Dispose()
             Next
 
         End Sub
