@@ -49,12 +49,12 @@ Public Class ScriptMap
                 OtherScriptMap.IncludedVerbs.Count <> IncludedVerbs.Count)
 
             If IsEqual Then
-                Dim VerbLoop_Index As Integer
+                Dim VerbIndex As Integer
 
                 ' The counts are already known to be equal here, so indexing the other list stays
                 ' in range.
-                For VerbLoop_Index = 0 To IncludedVerbs.Count - 1
-                    If OtherScriptMap.IncludedVerbs(VerbLoop_Index) <> IncludedVerbs(VerbLoop_Index) Then
+                For VerbIndex = 0 To IncludedVerbs.Count - 1
+                    If OtherScriptMap.IncludedVerbs(VerbIndex) <> IncludedVerbs(VerbIndex) Then
                         IsEqual = False
                         Exit For
                     End If

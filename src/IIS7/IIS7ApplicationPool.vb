@@ -116,18 +116,18 @@ Namespace IIS7
             Get
                 ' Any library identity type without a case below, such as ApplicationPoolIdentity,
                 ' is reported as NetworkService.
-                Dim IIS7Type As ApplicationPoolProcessModelIdentityType = ApplicationPoolProcessModelIdentityType.NetworkService
+                Dim Result As ApplicationPoolProcessModelIdentityType = ApplicationPoolProcessModelIdentityType.NetworkService
                 Select Case ProcessModel.IdentityType
                     Case Microsoft.Web.Administration.ProcessModelIdentityType.LocalSystem
-                        IIS7Type = ApplicationPoolProcessModelIdentityType.LocalSystem
+                        Result = ApplicationPoolProcessModelIdentityType.LocalSystem
                     Case Microsoft.Web.Administration.ProcessModelIdentityType.LocalService
-                        IIS7Type = ApplicationPoolProcessModelIdentityType.LocalService
+                        Result = ApplicationPoolProcessModelIdentityType.LocalService
                     Case Microsoft.Web.Administration.ProcessModelIdentityType.NetworkService
-                        IIS7Type = ApplicationPoolProcessModelIdentityType.NetworkService
+                        Result = ApplicationPoolProcessModelIdentityType.NetworkService
                     Case Microsoft.Web.Administration.ProcessModelIdentityType.SpecificUser
-                        IIS7Type = ApplicationPoolProcessModelIdentityType.SpecificUser
+                        Result = ApplicationPoolProcessModelIdentityType.SpecificUser
                 End Select
-                Return IIS7Type
+                Return Result
             End Get
             Set(ByVal value As ApplicationPoolProcessModelIdentityType)
                 ' A value without a case leaves the identity type unchanged.

@@ -188,22 +188,22 @@ Public Class IIS7Manager
     ''' <summary>
     ''' Maps the library's ObjectState to RunningState. Any value not listed stays Unknown.
     ''' </summary>
-    Public Shared Function ConvertObjectStateToRunningState(ByVal State As ObjectState)
+    Public Shared Function ConvertObjectStateToRunningState(ByVal State As ObjectState) As RunningState
 
-        Dim RunningState As RunningState = RunningState.Unknown
+        Dim Result As RunningState = RunningState.Unknown
         Select Case State
             Case ObjectState.Started
-                RunningState = RunningState.Started
+                Result = RunningState.Started
             Case ObjectState.Starting
-                RunningState = RunningState.Starting
+                Result = RunningState.Starting
             Case ObjectState.Stopped
-                RunningState = RunningState.Stopped
+                Result = RunningState.Stopped
             Case ObjectState.Stopping
-                RunningState = RunningState.Stopping
+                Result = RunningState.Stopping
             Case ObjectState.Unknown
-                RunningState = RunningState.Unknown
+                Result = RunningState.Unknown
         End Select
-        Return RunningState
+        Return Result
 
     End Function
 
@@ -231,18 +231,18 @@ Public Class IIS7Manager
     ''' </summary>
     Public Shared Function GetIsapiCgiRestrictionsFromConfiguration(ByVal IIS7Server As ServerManager) As List(Of IIsapiCgiRestriction)
 
-        Dim Filters As List(Of IIsapiCgiRestriction) = New List(Of IIsapiCgiRestriction)
+        Dim Restrictions As List(Of IIsapiCgiRestriction) = New List(Of IIsapiCgiRestriction)
 
         Dim Config As Configuration = IIS7Server.GetApplicationHostConfiguration
-        Dim IsapiFiltersConfigSection As ConfigurationSection = Config.GetSection("system.webServer/security/isapiCgiRestriction")
+        Dim RestrictionsConfigSection As ConfigurationSection = Config.GetSection("system.webServer/security/isapiCgiRestriction")
 
-        Dim FiltersCollection As ConfigurationElementCollection = IsapiFiltersConfigSection.GetCollection
-        For Each FilterElement As ConfigurationElement In FiltersCollection
-            Dim Filter As IIS7IsapiCgiRestriction = New IIS7IsapiCgiRestriction(FilterElement)
-            Filters.Add(Filter)
+        Dim RestrictionsCollection As ConfigurationElementCollection = RestrictionsConfigSection.GetCollection
+        For Each RestrictionElement As ConfigurationElement In RestrictionsCollection
+            Dim Restriction As IIS7IsapiCgiRestriction = New IIS7IsapiCgiRestriction(RestrictionElement)
+            Restrictions.Add(Restriction)
         Next
 
-        Return Filters
+        Return Restrictions
 
     End Function
 
@@ -283,12 +283,12 @@ Public Class IIS7Manager
         LimitsElement.SetAttributeValue("maxAllowedContentLength", Value)
 
         'Unlock section
-        Dim NewConfig As Configuration = IIS7Server.GetApplicationHostConfiguration
+        Dim ApplicationHostConfig As Configuration = IIS7Server.GetApplicationHostConfiguration
         ' Then requestFiltering is set to overrideModeDefault "Allow" in applicationHost, so
         ' lower-level configuration files may hold this section. Both changes persist only on
         ' CommitChanges.
-        Dim ConfigurationSection As SectionDefinition = NewConfig.RootSectionGroup.SectionGroups("system.webServer").SectionGroups("security").Sections("requestFiltering")
-        ConfigurationSection.OverrideModeDefault = "Allow"
+        Dim RequestFilteringDefinition As SectionDefinition = ApplicationHostConfig.RootSectionGroup.SectionGroups("system.webServer").SectionGroups("security").Sections("requestFiltering")
+        RequestFilteringDefinition.OverrideModeDefault = "Allow"
 
     End Sub
 

@@ -118,11 +118,11 @@ Public Class IIS7Site
         ' The binding string is built as in ConstructHttpBindingInformation, for example
         ' "*:80:shop". The protocol is passed separately.
         Binding = Site.Bindings.Add(IIS7Manager.ConstructHttpBindingInformation(Port, IPAddress, HostHeader), Protocol)
-        Dim wBinding As New IIS7Binding(Me, Binding)
+        Dim NewBinding As New IIS7Binding(Me, Binding)
         If _Bindings IsNot Nothing Then
-            _Bindings.Add(wBinding)
+            _Bindings.Add(NewBinding)
         End If
-        Return wBinding
+        Return NewBinding
 
     End Function
 
@@ -132,11 +132,11 @@ Public Class IIS7Site
         ' BindingInformation is passed through unchanged, for example "*:443:", together with the
         ' certificate hash and store name.
         Binding = Site.Bindings.Add(BindingInformation, CertificateHash, CertificateStoreName)
-        Dim wBinding As New IIS7Binding(Me, Binding)
+        Dim NewBinding As New IIS7Binding(Me, Binding)
         If _Bindings IsNot Nothing Then
-            _Bindings.Add(wBinding)
+            _Bindings.Add(NewBinding)
         End If
-        Return wBinding
+        Return NewBinding
 
     End Function
 
@@ -144,11 +144,11 @@ Public Class IIS7Site
 
         Dim Binding As Microsoft.Web.Administration.Binding
         Binding = Site.Bindings.Add(BindingInformation, CertificateHash, CertificateStoreName, sslFlags)
-        Dim wBinding As New IIS7Binding(Me, Binding)
+        Dim NewBinding As New IIS7Binding(Me, Binding)
         If _Bindings IsNot Nothing Then
-            _Bindings.Add(wBinding)
+            _Bindings.Add(NewBinding)
         End If
-        Return wBinding
+        Return NewBinding
 
     End Function
 
